@@ -11,18 +11,18 @@ Public Class INIunicode
 
 #Region " Konstanten für externen API-Funktionsaufruf "
 
-    Private Declare Unicode Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringW" (ByVal lpApplicationName As String, ByVal lpSchlüsselName As String,
-               ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer,
-               ByVal lpFileName As String) As Integer
-    Private Declare Unicode Function GetPrivateProfileSection Lib "kernel32" Alias "GetPrivateProfileSectionW" (ByVal Section As String, ByVal sReturnedString As String, ByVal lSize As Integer, ByVal FileName As String) As Integer
+    Private Declare Unicode Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringW" (<MarshalAs(UnmanagedType.LPTStr)> ByVal lpApplicationName As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpSchlüsselName As String,
+               <MarshalAs(UnmanagedType.LPTStr)> ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer,
+               <MarshalAs(UnmanagedType.LPTStr)> ByVal lpFileName As String) As Integer
+    Private Declare Unicode Function GetPrivateProfileSection Lib "kernel32" Alias "GetPrivateProfileSectionW" (<MarshalAs(UnmanagedType.LPTStr)> ByVal Section As String, ByVal sReturnedString As String, ByVal lSize As Integer, <MarshalAs(UnmanagedType.LPTStr)> ByVal FileName As String) As Integer
     Private Declare Unicode Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringW" (
-               ByVal lpApplicationName As String, ByVal lpKeyName As String,
-               ByVal lpString As String, ByVal lpFileName As String) As Integer
+               <MarshalAs(UnmanagedType.LPTStr)> ByVal lpApplicationName As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpKeyName As String,
+               <MarshalAs(UnmanagedType.LPTStr)> ByVal lpString As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpFileName As String) As Integer
     ''' <summary>
     ''' Aliased to WritePrivateProfileStringW; the two Integer zeros go as null key and null value,
     ''' which makes the API remove the whole section.
     ''' </summary>
-    Private Declare Unicode Function DeletePrivateProfileSection Lib "kernel32" Alias "WritePrivateProfileStringW" (ByVal Section As String, ByVal NoKey As Integer, NoSetting As Integer, ByVal FileName As String) As Integer
+    Private Declare Unicode Function DeletePrivateProfileSection Lib "kernel32" Alias "WritePrivateProfileStringW" (<MarshalAs(UnmanagedType.LPTStr)> ByVal Section As String, ByVal NoKey As Integer, NoSetting As Integer, <MarshalAs(UnmanagedType.LPTStr)> ByVal FileName As String) As Integer
 #End Region
 
 #Region " Privates Datenfeld "

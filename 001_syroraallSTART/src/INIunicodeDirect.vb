@@ -1,12 +1,12 @@
 Module INIunicodeDirect
 
     Private Declare Unicode Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringW" (
-               ByVal lpApplicationName As String, ByVal lpKeyName As String,
-               ByVal lpString As String, ByVal lpFileName As String) As Integer
+               <MarshalAs(UnmanagedType.LPTStr)> ByVal lpApplicationName As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpKeyName As String,
+               <MarshalAs(UnmanagedType.LPTStr)> ByVal lpString As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpFileName As String) As Integer
 
-    Private Declare Unicode Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringW" (ByVal lpApplicationName As String, ByVal lpSchlüsselName As String,
-           ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer,
-           ByVal lpFileName As String) As Integer
+    Private Declare Unicode Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringW" (<MarshalAs(UnmanagedType.LPTStr)> ByVal lpApplicationName As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpSchlüsselName As String,
+           <MarshalAs(UnmanagedType.LPTStr)> ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer,
+           <MarshalAs(UnmanagedType.LPTStr)> ByVal lpFileName As String) As Integer
 
     ''' <summary>
     ''' The file is converted to UTF-16, or created, before the write, because the API needs an

@@ -38,7 +38,7 @@ Module Allgemein
         'PlanVerwalungs-Pfad feststellen
         '####################################################################################
         BasePfad = System.AppDomain.CurrentDomain.BaseDirectory
-        If Right(BasePfad, 1) = "\" Then
+        If Right(BasePfad, 1) = Path.DirectorySeparatorChar Then
             BasePfad = Left(BasePfad, BasePfad.Length - 1)
         End If
 

@@ -206,8 +206,8 @@ Public Class INIansi
                                                  s.EndsWith("]"))
 
                 If Zw > -1 Then
-                    ' Ends before the next header and also drops the line just above it.
-                    Array.Resize(ReadData, Zw - 1)
+                    ' Ends before the next header.
+                    Array.Resize(ReadData, Zw)
                 End If
             Else
                     ' Nothing also comes back for a missing file or any exception.
@@ -307,17 +307,17 @@ Public Class INIansi
 
     End Function
     'In einer Initialisierungsdatei können Sie mit der Funktion WritePrivateProfileSection einen ganzen Abschnitt in einem Rutsch löschen. Als Parameter übergeben Sie den Namen des Abschnitts und die Datei, in der Sie die Abschnitte ausradieren möchten. Als drittes und viertes Argument definieren Sie Nothing,Nothing.
-    Private Declare Ansi Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
-    Private Declare Ansi Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpSchlüsselName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
+    Private Declare Ansi Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (<MarshalAs(UnmanagedType.LPTStr)> ByVal lpApplicationName As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpKeyName As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpString As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpFileName As String) As Integer
+    Private Declare Ansi Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (<MarshalAs(UnmanagedType.LPTStr)> ByVal lpApplicationName As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpSchlüsselName As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpFileName As String) As Integer
     Public Pfad As String
 
 #Region "neu"
-    Private Declare Ansi Function GetPrivateProfileSection Lib "kernel32" Alias "GetPrivateProfileSectionA" (ByVal Section As String, ByVal sReturnedString As String, ByVal lSize As Integer, ByVal FileName As String) As Integer
+    Private Declare Ansi Function GetPrivateProfileSection Lib "kernel32" Alias "GetPrivateProfileSectionA" (<MarshalAs(UnmanagedType.LPTStr)> ByVal Section As String, ByVal sReturnedString As String, ByVal lSize As Integer, <MarshalAs(UnmanagedType.LPTStr)> ByVal FileName As String) As Integer
 
     ''' <summary>
     ''' The Integer parameters send 0 for key and value, which deletes the whole section.
     ''' </summary>
-    Private Declare Ansi Function DeletePrivateProfileSection Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal Section As String, ByVal NoKey As Integer, ByVal NoSetting As Integer, ByVal FileName As String) As Integer
+    Private Declare Ansi Function DeletePrivateProfileSection Lib "kernel32" Alias "WritePrivateProfileStringA" (<MarshalAs(UnmanagedType.LPTStr)> ByVal Section As String, ByVal NoKey As Integer, ByVal NoSetting As Integer, <MarshalAs(UnmanagedType.LPTStr)> ByVal FileName As String) As Integer
 
 #End Region
 

@@ -21,34 +21,34 @@ Public Class INIunicode
 #Region "Deklarationen"
 
     Private Declare Unicode Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringW" _
-(ByVal lpApplicationName As String, _
-ByVal lpSchlüsselName As String, _
-ByVal lpDefault As String, _
+(<MarshalAs(UnmanagedType.LPTStr)> ByVal lpApplicationName As String, _
+<MarshalAs(UnmanagedType.LPTStr)> ByVal lpSchlüsselName As String, _
+<MarshalAs(UnmanagedType.LPTStr)> ByVal lpDefault As String, _
 ByVal lpReturnedString As String, _
 ByVal nSize As Integer, _
-ByVal lpFileName As String) As Integer
+<MarshalAs(UnmanagedType.LPTStr)> ByVal lpFileName As String) As Integer
 
     Private Declare Unicode Function GetPrivateProfileSection Lib "kernel32" Alias "GetPrivateProfileSectionW" _
-(ByVal Section As String, _
+(<MarshalAs(UnmanagedType.LPTStr)> ByVal Section As String, _
 ByVal sReturnedString As String, _
 ByVal lSize As Integer, _
-ByVal FileName As String) As Integer
+<MarshalAs(UnmanagedType.LPTStr)> ByVal FileName As String) As Integer
 
     Private Declare Unicode Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringW" _
-(ByVal lpApplicationName As String, _
-ByVal lpKeyName As String, _
-ByVal lpString As String, _
-ByVal lpFileName As String) As Integer
+(<MarshalAs(UnmanagedType.LPTStr)> ByVal lpApplicationName As String, _
+<MarshalAs(UnmanagedType.LPTStr)> ByVal lpKeyName As String, _
+<MarshalAs(UnmanagedType.LPTStr)> ByVal lpString As String, _
+<MarshalAs(UnmanagedType.LPTStr)> ByVal lpFileName As String) As Integer
 
     ''' <summary>
     ''' Second declaration of WritePrivateProfileStringW. Passing 0 for key and value marshals both
     ''' as null, which removes the whole section.
     ''' </summary>
     Private Declare Unicode Function DeletePrivateProfileSection Lib "kernel32" Alias "WritePrivateProfileStringW" _
- (ByVal Section As String, _
+ (<MarshalAs(UnmanagedType.LPTStr)> ByVal Section As String, _
  ByVal NoKey As Integer, _
  ByVal NoSetting As Integer, _
- ByVal FileName As String) As Integer
+ <MarshalAs(UnmanagedType.LPTStr)> ByVal FileName As String) As Integer
 
 #End Region
 

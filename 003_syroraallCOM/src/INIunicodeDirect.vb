@@ -16,18 +16,18 @@ Module INIunicodeDirect
 #Region "Deklarationen"
 
     Private Declare Unicode Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringW" _
-(ByVal lpApplicationName As String, _
-ByVal lpKeyName As String, _
-ByVal lpString As String, _
-ByVal lpFileName As String) As Integer
+(<MarshalAs(UnmanagedType.LPTStr)> ByVal lpApplicationName As String, _
+<MarshalAs(UnmanagedType.LPTStr)> ByVal lpKeyName As String, _
+<MarshalAs(UnmanagedType.LPTStr)> ByVal lpString As String, _
+<MarshalAs(UnmanagedType.LPTStr)> ByVal lpFileName As String) As Integer
 
     Private Declare Unicode Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringW" _
-(ByVal lpApplicationName As String, _
-ByVal lpKeyName As String, _
-ByVal lpDefault As String, _
+(<MarshalAs(UnmanagedType.LPTStr)> ByVal lpApplicationName As String, _
+<MarshalAs(UnmanagedType.LPTStr)> ByVal lpKeyName As String, _
+<MarshalAs(UnmanagedType.LPTStr)> ByVal lpDefault As String, _
 ByVal lpReturnedString As String, _
 ByVal nSize As Integer, _
-ByVal lpFileName As String) As Integer
+<MarshalAs(UnmanagedType.LPTStr)> ByVal lpFileName As String) As Integer
 
 #End Region
 
