@@ -76,14 +76,16 @@ Friend Module Helpers
     ''' </summary>
     Friend Sub CloseMessageBox(ByVal program As Process, ByVal title As String)
         Assert.False(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "The message box tests need a display: run them under xvfb-run.")
-        Dim window As String = ""
+        Dim seen As Boolean = False
         Dim deadline As Date = Now.AddSeconds(60)
-        While window = "" AndAlso Not program.HasExited AndAlso Now < deadline
-            Threading.Thread.Sleep(200)
-            window = Xdotool("search --name ""^" & title & "$""").Split(CChar(vbLf))(0)
+        While Not program.WaitForExit(300) AndAlso Now < deadline
+            Dim window As String = Xdotool("search --name ""^" & title & "$""").Split(CChar(vbLf))(0)
+            If window <> "" Then
+                seen = True
+                Xdotool("windowfocus --sync " & window & " key Return")
+            End If
         End While
-        Assert.True(window <> "", "No message box """ & title & """ appeared.")
-        Xdotool("windowfocus --sync " & window & " key Return")
+        Assert.True(seen, "No message box """ & title & """ appeared.")
         WaitForEnd(program)
     End Sub
 
