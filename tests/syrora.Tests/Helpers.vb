@@ -20,8 +20,17 @@ Friend Module Helpers
         Return Path.Combine(RepoRoot, part, "src", "bin", configuration, "net48")
     End Function
 
+    ''' <summary>All folders of one test run, removed when the run ends.</summary>
+    Private ReadOnly RunFolder As String = StartRunFolder()
+
+    Private Function StartRunFolder() As String
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "syrora-tests-" & Guid.NewGuid().ToString("N"))
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() Directory.Delete(folder, True)
+        Return folder
+    End Function
+
     Friend Function NewFolder() As String
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "syrora-" & Guid.NewGuid().ToString("N"))
+        Dim folder As String = Path.Combine(RunFolder, Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         Return folder
     End Function

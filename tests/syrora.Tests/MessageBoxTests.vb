@@ -4,12 +4,6 @@
 ''' </summary>
 Public Class MessageBoxTests
 
-    Private Shared Sub AssertStarterEndsWithoutStarting(ByVal registry As String, ByVal target As String)
-        CloseMessageBox(StarterTests.StartStarter(registry), "Info")
-        Threading.Thread.Sleep(500)
-        Assert.False(File.Exists(Path.Combine(target, "started.log")))
-    End Sub
-
     <Fact>
     Public Sub Starter_WithoutRegistryData_EndsWithMessageBox()
         Dim registry As String = NewFolder()
@@ -17,21 +11,15 @@ Public Class MessageBoxTests
         Assert.All(StarterTests.TypeLibKeys, Sub(key) Assert.Null(StarterTests.DefaultValue(registry, key)))
     End Sub
 
-    <Fact>
-    Public Sub Starter_WithoutProgramFile_EndsWithMessageBox()
+    <Theory, InlineData("cadprogram"), InlineData("NemAll_AllplanComServer10.dll")>
+    Public Sub Starter_WithoutInstalledFile_EndsWithMessageBox(ByVal installedFile As String)
         Dim registry As String = Nothing
         Dim target As String = StarterTests.Install(registry)
-        File.Delete(Path.Combine(target, "cadprogram"))
-        AssertStarterEndsWithoutStarting(registry, target)
-        Assert.All(StarterTests.TypeLibKeys, Sub(key) Assert.Null(StarterTests.DefaultValue(registry, key)))
-    End Sub
+        File.Delete(Path.Combine(target, installedFile))
 
-    <Fact>
-    Public Sub Starter_WithoutComDll_EndsWithMessageBox()
-        Dim registry As String = Nothing
-        Dim target As String = StarterTests.Install(registry)
-        File.Delete(Path.Combine(target, "NemAll_AllplanComServer10.dll"))
-        AssertStarterEndsWithoutStarting(registry, target)
+        CloseMessageBox(StarterTests.StartStarter(registry), "Info")
+        Threading.Thread.Sleep(500)
+        Assert.False(File.Exists(Path.Combine(target, "started.log")))
         Assert.All(StarterTests.TypeLibKeys, Sub(key) Assert.Null(StarterTests.DefaultValue(registry, key)))
     End Sub
 
