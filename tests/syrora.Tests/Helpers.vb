@@ -91,10 +91,10 @@ Friend Module Helpers
             Dim window As String = Xdotool("search --name ""^" & title & "$""").Split(CChar(vbLf))(0)
             If window <> "" Then
                 seen = True
-                Xdotool("windowfocus --sync " & window & " key Return")
+                Xdotool("key --window " & window & " Return")
             End If
         End While
-        Assert.True(seen, "No message box """ & title & """ appeared.")
+        Assert.True(seen, "No message box """ & title & """ appeared; the program ended with " & program.ExitCode & ".")
         WaitForEnd(program)
     End Sub
 
