@@ -20,11 +20,19 @@ Friend Module Helpers
         Return Path.Combine(RepoRoot, part, "src", "bin", configuration, "net48")
     End Function
 
-    ''' <summary>All folders of one test run, removed when the run ends.</summary>
+    ''' <summary>
+    ''' All folders of one test run, removed when the run ends. Mono's registry of this process
+    ''' (INIRegistry's tests) lies in its folder "registry": the variable is set here, before any
+    ''' test starts a program, since a change of the environment while another thread copies it
+    ''' for a new process can lose variables such as DISPLAY.
+    ''' </summary>
     Private ReadOnly RunFolder As String = StartRunFolder()
+    Friend ReadOnly RegistryFolder As String = Path.Combine(RunFolder, "registry")
 
     Private Function StartRunFolder() As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), "syrora-tests-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(folder, "registry"))
         AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() Directory.Delete(folder, True)
         Return folder
     End Function
@@ -54,7 +62,7 @@ Friend Module Helpers
     ''' a run that should show none gets no display.
     ''' </summary>
     Friend Function Start(ByVal exe As String, ByVal arguments As String, ByVal environment As IDictionary(Of String, String), Optional ByVal withDisplay As Boolean = False) As Process
-        Dim info As New ProcessStartInfo("mono", """" & exe & """ " & arguments) With {.UseShellExecute = False, .WorkingDirectory = Path.GetDirectoryName(exe)}
+        Dim info As New ProcessStartInfo("mono", """" & exe & """ " & arguments) With {.UseShellExecute = False, .WorkingDirectory = RunFolder}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         If Not withDisplay Then info.EnvironmentVariables.Remove("DISPLAY")
         For Each pair As KeyValuePair(Of String, String) In environment

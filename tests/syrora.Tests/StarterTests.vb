@@ -51,9 +51,6 @@ Public Class StarterTests
 
     <Fact>
     Public Sub Registry_CreatesQueriesListsAndDeletesKeysAndValues()
-        ' Mono reads MONO_REGISTRY_PATH on the first access; only this test uses the registry in
-        ' this process.
-        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", NewFolder())
         Dim reg As New syrora.allSTART.INIRegistry
         Dim machine As syrora.allSTART.INIRegistry.ERegistryPossibleRoots = syrora.allSTART.INIRegistry.ERegistryPossibleRoots.HKEY_LOCAL_MACHINE
         Const Key As String = "SOFTWARE\syrora\Test"
@@ -67,6 +64,7 @@ Public Class StarterTests
         Assert.True(reg.CreateValue(machine, Key, "Bytes", New Byte() {1, 2, 3}))
         Assert.True(reg.CreateValue(machine, Key, "Number", 42))
         Assert.True(reg.CreateValue(machine, Key, "Big", 5000000000L))
+        Assert.True(File.Exists(Path.Combine(RegistryFolder, "LocalMachine", "software", "syrora", "test", "values.xml")))
 
         Assert.Equal("Wert", reg.QueryValue(machine, Key, "Text", ""))
         Assert.Equal(New Byte() {1, 2, 3}, reg.QueryValue(machine, Key, "Bytes", New Byte() {}))
