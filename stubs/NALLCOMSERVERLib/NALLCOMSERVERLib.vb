@@ -248,7 +248,7 @@ Public Class AllplLayout
     ''' </summary>
     Public Sub GetAlteration(ByRef a1 As Object, ByRef a2 As Object, ByRef a3 As Object, ByRef a4 As Object, ByRef a5 As Object, ByRef a6 As Object,
                              ByRef a7 As Object, ByRef a8 As Object, ByRef a9 As Object, ByRef a10 As Object, ByRef a11 As Object)
-        Dim entries As List(Of String()) = m_Section.Lines.FindAll(Function(l) l.Length = 2 AndAlso l(0) = "Alteration")
+        Dim entries As List(Of String()) = m_Section.Lines.FindAll(Function(l) SessionSection.IsKey(l, "Alteration"))
         Dim fields(10)() As String
         For f As Integer = 0 To 10
             fields(f) = New String(entries.Count - 1) {}
@@ -264,7 +264,7 @@ Public Class AllplLayout
     Public Sub SetAlteration(ByVal a1 As Object, ByVal a2 As Object, ByVal a3 As Object, ByVal a4 As Object, ByVal a5 As Object, ByVal a6 As Object,
                              ByVal a7 As Object, ByVal a8 As Object, ByVal a9 As Object, ByVal a10 As Object, ByVal a11 As Object)
         Dim fields As Object() = {a1, a2, a3, a4, a5, a6, a7, a8, a9, a10, a11}
-        m_Section.Lines.RemoveAll(Function(l) l.Length = 2 AndAlso l(0) = "Alteration")
+        m_Section.Lines.RemoveAll(Function(l) SessionSection.IsKey(l, "Alteration"))
         For e As Integer = 0 To UBound(a1)
             Dim entry(10) As String
             For f As Integer = 0 To 10

@@ -18,8 +18,13 @@ Friend Class SessionSection
         Me.Title = title
     End Sub
 
+    ''' <summary>Keys match without regard to case.</summary>
+    Public Shared Function IsKey(ByVal line As String(), ByVal key As String) As Boolean
+        Return line.Length = 2 AndAlso String.Equals(line(0), key, StringComparison.OrdinalIgnoreCase)
+    End Function
+
     Public Function Find(ByVal key As String) As String()
-        Return Lines.Find(Function(l) l.Length = 2 AndAlso String.Equals(l(0), key, StringComparison.OrdinalIgnoreCase))
+        Return Lines.Find(Function(l) IsKey(l, key))
     End Function
 
     Public Function GetValue(ByVal key As String) As String
