@@ -107,7 +107,7 @@ Public Class INIansi
 
         On Error Resume Next
 
-        SektionRename = True
+        SektionRename = False
 
         If Pfad = "" Then Exit Function
         If IO.File.Exists(Pfad) = False Then Exit Function
@@ -115,6 +115,7 @@ Public Class INIansi
         ' Replaces every "[old]" in the whole file, case-insensitively, including in values and
         ' comments. Encoding.Default keeps the ANSI code page the API uses.
         IO.File.WriteAllText(Pfad, Replace(IO.File.ReadAllText(Pfad, Encoding.Default), "[" & OldSchlüssel & "]", "[" & NewSchlüssel & "]", 1, -1, CompareMethod.Text), Encoding.Default)
+        SektionRename = (Err.Number = 0)
 
     End Function
 
@@ -122,7 +123,7 @@ Public Class INIansi
 
         On Error Resume Next
 
-        AddEmptyRowAtEnd = True
+        AddEmptyRowAtEnd = False
 
         If Pfad = "" Then Exit Function
 
@@ -130,6 +131,7 @@ Public Class INIansi
         ' missing. Removing the marker text then leaves only that line's break.
         AddEmptyRowAtEnd = WritePrivateProfileString(Sektion, "EMPTY", "EMPTY|EMPTY", Pfad)
         IO.File.WriteAllText(Pfad, Replace(IO.File.ReadAllText(Pfad, Encoding.Default), "EMPTY=EMPTY|EMPTY", "", 1, -1, CompareMethod.Binary), Encoding.Default)
+        If Err.Number <> 0 Then AddEmptyRowAtEnd = False
 
     End Function
 

@@ -190,10 +190,12 @@ Public Class INIunicode
 
         On Error Resume Next
 
-        Dim roboStatus As Boolean = True
+        Dim roboStatus As Boolean = False
 
         If m_Pfad = "" Then Return roboStatus
         If Not System.IO.File.Exists(m_Pfad) Then Return roboStatus
+        ' Codierung erzwingen
+        If Not m_isUnicode Then convertANSI2UNICODE()
 
         ' With count -1 and CompareMethod.Text, every "[Old]" is replaced whatever its case, and
         ' this includes matches inside values.
@@ -202,7 +204,8 @@ Public Class INIunicode
                                                             "[" & OldSchlüssel & "]", "[" & NewSchlüssel & "]", 1, -1, CompareMethod.Text),
                                                             System.Text.Encoding.Unicode)
 
-        ' True is returned even when no match was found or an error occurred.
+        ' True is returned even when no match was found, but not when an error occurred.
+        roboStatus = (Err.Number = 0)
         Return roboStatus
 
     End Function
@@ -215,7 +218,7 @@ Public Class INIunicode
 
         On Error Resume Next
 
-        Dim roboStatus As Boolean = True
+        Dim roboStatus As Boolean = False
 
         If Me.m_Pfad = "" Then Return roboStatus
         ' Codierung erzwingen
@@ -235,7 +238,7 @@ Public Class INIunicode
         ' The placeholder line written at the end of the section is "EMPTY=EMPTY|EMPTY".
         Const FakeValue As String = FakeKey & "|EMPTY"
 
-        ' The result reflects only the placeholder write.
+        ' The result reflects the placeholder write and its removal.
         roboStatus = WritePrivateProfileString(Sektion, FakeKey, FakeValue, Me.m_Pfad) <> 0
 
         ' jetzt im file löschen, so das es nicht auf den Monitor kommt ...
@@ -243,6 +246,7 @@ Public Class INIunicode
                                                             System.Text.Encoding.Default),
                                                            FakeKey & "=" & FakeValue, ""),
                                                             System.Text.Encoding.Unicode)
+        If Err.Number <> 0 Then roboStatus = False
 
         Return roboStatus
 

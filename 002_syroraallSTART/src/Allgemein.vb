@@ -91,7 +91,7 @@ Module Allgemein
 
 
         ' Programm starten
-        Shell(ProgramFile, AppWinStyle.NormalFocus, False)
+        Shell("""" & ProgramFile & """", AppWinStyle.NormalFocus, False)
 
         End
     End Sub

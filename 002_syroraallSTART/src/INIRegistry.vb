@@ -610,6 +610,7 @@ Public Class INIRegistry
                 ' value yields only its type name, such as "System.Byte[]".
                 nValues.Add(rkBase.GetValue(key).ToString)
             Next
+            rkBase.Close()
             bReturn = True
         End If
 
@@ -650,6 +651,7 @@ Public Class INIRegistry
                     list.Add(childKeyName)
 
                 Next
+                SubKey.Close()
             End If
         Catch ex As Exception
 

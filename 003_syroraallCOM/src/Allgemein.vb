@@ -363,8 +363,8 @@ Module Allgemein
     End Function
 
     ''' <summary>
-    ''' Switches to layout Nr only when it is not already active. A non-numeric Nr still returns
-    ''' True without switching. A number beyond Integer range makes CInt throw, which reports False.
+    ''' Switches to layout Nr only when it is not already active. A non-numeric Nr returns False
+    ''' without switching. A number beyond Integer range makes CInt throw, which reports False.
     ''' </summary>
     Public Function AllplanPlanWechsel() As Boolean
 
@@ -391,7 +391,7 @@ Module Allgemein
                 tmpPRJ = Nothing
                 tmpApp = Nothing
             End If
-            Return True
+            Return IsNumeric(nPlanNummer)
         Catch ex As Exception
         End Try
         Return False
@@ -566,12 +566,12 @@ Module Allgemein
                     For AIndex As Integer = 0 To UBound(FreigabeDatum)
                         TMPPlanDisplaymodeRead = ALLcomIndex(AIndex)
 
-                        ' Removes the first nIndexZeichen characters only when the text is longer
-                        ' than that. With 2, "A-Rev" becomes "Rev". With 100, texts of up to 100
+                        ' Keeps the first nIndexZeichen characters when the text is longer than
+                        ' that. With 3, "A-Rev" becomes "A-R". With 100, texts of up to 100
                         ' characters stay unchanged.
                         If nIndexZeichen > 0 Then
                             If nIndexZeichen < TMPPlanDisplaymodeRead.Length Then
-                                TMPPlanDisplaymodeRead = Right(TMPPlanDisplaymodeRead, Len(TMPPlanDisplaymodeRead) - nIndexZeichen)
+                                TMPPlanDisplaymodeRead = Left(TMPPlanDisplaymodeRead, nIndexZeichen)
                             End If
                         End If
                         If InStr(1, TMPPlanDisplaymodeRead, "'", CompareMethod.Text) > 0 Then
@@ -652,6 +652,11 @@ Module Allgemein
                     Dim nCadElements As CadElements = nAllplanDocument.Select(nCadElementFilter)
                     If nCadElements.Count > 0 Then
                         For Each nAllplanRoom As Room In nCadElements
+                            ' Only the plan's own room, named as on saving, gives its values.
+                            Dim nRaumName As String = LCase(AllplanRaumName(nAllplanRoom, "Name"))
+                            For nID As Integer = 0 To 19
+                                nAllplanMerkmalID(nID) = IIf(nRaumName = LCase("pelnodex-pv") Or nRaumName = LCase("syrora-pv"), "true", "")
+                            Next
                             For Each TMPDummy As Object In nAllplanRoom.Attributes
                                 Select Case LCase(TMPDummy.Name)
                                     Case LCase(nAllplanWert & " 01")
@@ -1119,9 +1124,10 @@ Module Allgemein
 
 
                     ' The file is written and imported only when at least one column was added.
-                    ' Lines are appended to allcom.xac: one header, then one row per room ID, all
-                    ' with the same values.
+                    ' allcom.xac is written anew: one header, then one row per room ID, all with
+                    ' the same values.
                     If TMPzeile1 <> Chr(9) Then
+                        If File.Exists(avaDat) Then File.Delete(avaDat)
                         SQLWrite(avaDat, nAllplanRoomID & TMPzeile1)
 
                         ' Room IDs were joined with commas, so an ID that itself contains a comma

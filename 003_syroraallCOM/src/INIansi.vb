@@ -94,8 +94,8 @@ Public Class INIansi
 
         On Error Resume Next
 
-        ' True on every path, even for a missing file or a failed write.
-        SektionRename = True
+        ' False without a file or when the read or write fails.
+        SektionRename = False
         'wenn kein Dateipfad spez ini
         If Pfad = "" Then Exit Function
         'wenn Datei nicht exist
@@ -104,14 +104,14 @@ Public Class INIansi
         ' Replaces every "[Old]" anywhere in the text, ignoring case, values included.
         ' Encoding.Default keeps the ANSI code page the A-functions use.
         File.WriteAllText(Pfad, Replace(File.ReadAllText(Pfad, Encoding.Default), "[" & OldSchlüssel & "]", "[" & NewSchlüssel & "]", 1, -1, CompareMethod.Text), Encoding.Default)
-
+        SektionRename = (Err.Number = 0)
 
     End Function
     Function AddEmptyRowAtEnd(Sektion As String) As Boolean
         'Hack
         On Error Resume Next
 
-        AddEmptyRowAtEnd = True
+        AddEmptyRowAtEnd = False
         'wenn kein Dateipfad spez ini
         If Pfad = "" Then Exit Function
 
@@ -119,8 +119,9 @@ Public Class INIansi
         AddEmptyRowAtEnd = WritePrivateProfileString(Sektion, "EMPTY", "EMPTY|EMPTY", Pfad)
 
         ' The case-sensitive Replace removes only the exact placeholder text and leaves an empty
-        ' line in the section. Errors here do not change the result.
+        ' line in the section. An error here makes the result False.
         File.WriteAllText(Pfad, Replace(File.ReadAllText(Pfad, Encoding.Default), "EMPTY=EMPTY|EMPTY", "", 1, -1, CompareMethod.Binary), Encoding.Default)
+        If Err.Number <> 0 Then AddEmptyRowAtEnd = False
     End Function
     Function SektionExist(Sektion As String, Optional BufferSize As Integer = 1024) As Boolean
 
@@ -183,7 +184,7 @@ Public Class INIansi
         If Pfad <> "" AndAlso File.Exists(Pfad) = True Then
 
             ' The header must match a whole line exactly, apart from case.
-            Dim ReadData() As String = File.ReadAllLines(Pfad, Encoding.ASCII)
+            Dim ReadData() As String = File.ReadAllLines(Pfad, Encoding.Default)
 
             Dim Zw As Integer = Array.FindIndex(ReadData,
                                     Function(s) s.ToLower = "[" & nSektion.ToLower & "]")

@@ -134,21 +134,22 @@ ByVal Wert As String) As Boolean
     Public Function SektionRename(ByVal OldSchlüssel As String, ByVal NewSchlüssel As String) As Boolean
         '===================== Funktion nur einmal pro Sektion aufrufen verhält sich sonst fehlerhaft =====
         On Error Resume Next
-        SektionRename = True
+        SektionRename = False
 
         If m_Pfad = "" Then Exit Function
         If System.IO.File.Exists(m_Pfad) = False Then Exit Function
+        If m_isUnicode = False Then convertANSI2UNICODE()
 
         ' Every occurrence of the bracketed name is replaced, without regard to case, including
         ' occurrences outside header lines. The file is read and written as UTF-16.
         System.IO.File.WriteAllText(m_Pfad, Replace(System.IO.File.ReadAllText(m_Pfad, System.Text.Encoding.Unicode), "[" & OldSchlüssel & "]", "[" & NewSchlüssel & "]", 1, -1, CompareMethod.Text), System.Text.Encoding.Unicode)
-
+        SektionRename = (Err.Number = 0)
 
     End Function
 
     Public Function AddEmptyRowAtEnd(ByVal Sektion As String) As Boolean
         On Error Resume Next
-        AddEmptyRowAtEnd = True
+        AddEmptyRowAtEnd = False
 
         If m_Pfad = "" Then Exit Function
 
@@ -164,6 +165,7 @@ ByVal Wert As String) As Boolean
 
         ' Removing the placeholder text leaves an empty line in the section.
         System.IO.File.WriteAllText(m_Pfad, Replace(System.IO.File.ReadAllText(m_Pfad, System.Text.Encoding.Default), "EMPTY=EMPTY|EMPTY", "", 1, -1, CompareMethod.Binary), System.Text.Encoding.Unicode)
+        If Err.Number <> 0 Then AddEmptyRowAtEnd = False
 
     End Function
     Public Function SektionExist(ByVal Sektion As String, Optional ByVal BufferSize As Integer = 1024) As Boolean
@@ -201,7 +203,7 @@ ByVal Wert As String) As Boolean
         Try
             If m_Pfad = "" Then Exit Function
             If System.IO.File.Exists(m_Pfad) = False Then Exit Function
-            myStrList = System.IO.File.ReadAllLines(m_Pfad, System.Text.Encoding.Unicode)
+            myStrList = System.IO.File.ReadAllLines(m_Pfad, System.Text.Encoding.Default)
             Dim StartID As Integer = Array.FindIndex(Of String)(myStrList, Function(s) s.ToLower() = "[" & nSektion.ToLower() & "]")
 
             If StartID > -1 Then

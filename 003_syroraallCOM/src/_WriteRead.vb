@@ -62,15 +62,14 @@ Module _WriteRead
     End Function
     Private Function DetectEncodingFromBom(ByVal data As Byte()) As System.Text.Encoding
         On Error Resume Next
-        ' Returns the first encoding, in GetEncodings order, whose preamble matches, or Nothing.
-        Return System.Text.Encoding.GetEncodings().Select(Function(info) info.GetEncoding()).FirstOrDefault(Function(enc) DataStartsWithBom(data, enc))
+        ' Returns the encoding with the longest preamble that matches, or Nothing.
+        Return System.Text.Encoding.GetEncodings().Select(Function(info) info.GetEncoding()).OrderByDescending(Function(enc) enc.GetPreamble().Length).FirstOrDefault(Function(enc) DataStartsWithBom(data, enc))
     End Function
     Private Function DataStartsWithBom(ByVal data As Byte(), ByVal enc As System.Text.Encoding) As Boolean
         On Error Resume Next
 
         Dim bom As Byte() = enc.GetPreamble()
-        If bom.Length <> 0 Then
-            ' Zip stops at the shorter array, so only the overlapping bytes are compared.
+        If bom.Length <> 0 AndAlso data.Length >= bom.Length Then
             Return data.Zip(bom, Function(x, y) x = y).All(Function(x) x)
         Else
             Return False

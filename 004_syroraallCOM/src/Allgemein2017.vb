@@ -371,7 +371,7 @@ Partial Module Allgemein
                 Allpl = Nothing
 
             End If
-            Return True
+            Return IsNumeric(nPid)
         Catch ex As Exception
         End Try
         Return False
@@ -562,7 +562,7 @@ Partial Module Allgemein
                                 Dim nIndexTxt As String = nCadIndexMemo(Ix)
 
                                 If mIndexBegr > 0 AndAlso nIndexTxt.Length > mIndexBegr Then
-                                    nIndexTxt = Right(nIndexTxt, CInt(Len(nIndexTxt) - mIndexBegr))
+                                    nIndexTxt = Left(nIndexTxt, CInt(mIndexBegr))
                                 End If
                                 ' Single quotes in the memo are removed rather than doubled.
                                 If InStr(1, nIndexTxt, "'", CompareMethod.Text) > 0 Then
@@ -657,6 +657,9 @@ Partial Module Allgemein
                             If PlainRooms.Count > 0 Then
 
                                 For Each AllplanRoom In PlainRooms
+                                    ' Only the plan's own room, named as on saving, gives its values.
+                                    Dim nRoomAnzeigeName As String = AllplanRaumName(AllplanRoom, "Name")
+                                    nRoomeigen = IIf(LCase(nRoomAnzeigeName) = LCase("csp-pv") Or LCase(nRoomAnzeigeName) = LCase("syrora-pv"), "true", "")
 
                                     ' Raumattribute orginal ausgeben
                                     For Each AllplanRoomAttribut As Object In AllplanRoom.Attributes
@@ -1173,6 +1176,7 @@ Partial Module Allgemein
                         ' When no column was chosen the header is only a tab, and nothing is
                         ' written or imported.
                         If Not nHeader = vbTab Then
+                            If System.IO.File.Exists(avaDat) Then System.IO.File.Delete(avaDat)
                             SQLWrite(avaDat, nRoomID & nHeader)
                             Dim nSaveRaume() As String = Split(nRoomTemp, ",")
                             For i As Integer = 0 To nSaveRaume.Length - 1

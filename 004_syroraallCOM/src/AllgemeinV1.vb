@@ -159,7 +159,7 @@ Partial Module Allgemein
                                 Dim nIndexTxt As String = nCadIndexMemo(Ix)
 
                                 If mIndexBegr > 0 AndAlso nIndexTxt.Length > mIndexBegr Then
-                                    nIndexTxt = Right(nIndexTxt, CInt(Len(nIndexTxt) - mIndexBegr))
+                                    nIndexTxt = Left(nIndexTxt, CInt(mIndexBegr))
                                 End If
                                 If InStr(1, nIndexTxt, "'", CompareMethod.Text) > 0 Then
                                     nIndexTxt = Replace(nIndexTxt, "'", "", 1, -1, CompareMethod.Text)

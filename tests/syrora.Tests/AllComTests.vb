@@ -128,7 +128,7 @@ Public Class AllComTests
     Public Sub PlanLesen_IndexZeichenTrimsRemarksAndBegrenzungWritesOneLine(ByVal program As String)
         Dim setup As New AllComSetup(program)
         setup.Run("ToDo=AllplanPlanLesen", "PRJpfad=" & setup.ProjectFolder, "IndexZeichen=3")
-        Assert.Contains("VALUES(1,1,'A',#03-10-2021#,'AB','st issue')", setup.SqlLines(2))
+        Assert.Contains("VALUES(1,1,'A',#03-10-2021#,'AB','Fir')", setup.SqlLines(2))
 
         File.Delete(Path.Combine(setup.Temp, "allcom.sql"))
         WriteLines(Path.Combine(setup.ProjectFolder, "PlanVerw.ini"), "[Index]", "Begrenzung=5")
@@ -177,6 +177,13 @@ Public Class AllComTests
         Assert.Equal("A3", setup.SessionValue("Room", "Attribute.Merkmal 01"))
         Assert.Equal("Doc", setup.SessionValue("Room", "Attribute.Merkmal 06"))
         Assert.Equal("Update_Label", setup.SessionValue("Services", "Executed"))
+
+        setup.Run("ToDo=AllplanPlanSpeichern", "AllplanWert=Wert", "AllplanRoomID=RoomID", "[SaveEigen]", "SaveEigen=true", "Wert02=xRed")
+        Assert.Equal({"RoomID" & vbTab & "Wert 02" & vbTab, "R1" & vbTab & "Red" & vbTab}, File.ReadAllLines(Path.Combine(setup.Temp, "allcom.xac")))
+        Assert.Equal("Red", setup.SessionValue("Room", "Attribute.Wert 02"))
+
+        setup.Run("ToDo=AllplanPlanLesen", "PRJpfad=" & setup.ProjectFolder, "AllplanExtend=true", "AllplanWert=Wert", "AllplanMerkmal=Merkmal")
+        Assert.EndsWith(",[Wert01]='Blue',[Size]='A3',[Wert02]='Red' where Nr =1", setup.SqlLines.Last())
     End Sub
 
     <Theory, InlineData("allCOM2022"), InlineData("allCOM2017")>

@@ -125,6 +125,10 @@ Public Class IniTests
         Assert.True(ini.BackupAnlegen(backup))
         Assert.True(ini.DateiLöschen())
         Assert.Equal("2", New syrora.allSTART.INIunicode(backup).WertLesen("C", "x"))
+
+        Dim ansi As New syrora.allSTART.INIunicode(FileWith("[Alt]", "A=Wert ä"))
+        Assert.True(ansi.SektionRename("Alt", "Neu"))
+        Assert.Equal("Wert ä", ansi.WertLesen("Neu", "A"))
     End Sub
 
     <Fact>
@@ -148,6 +152,12 @@ Public Class IniTests
         Assert.Equal({"k=1", "m=2"}, ini.SektionArray("S"))
         Assert.Equal({"z=1"}, ini.SektionArray("t"))
         Assert.Null(ini.SektionArray("Missing"))
+        Assert.Equal({"Grüße=ä"}, New syrora.allCOM.INIansi(FileWith("[Straße]", "Grüße=ä")).SektionArray("straße"))
+
+        Dim unicode As New syrora.allCOM.INIunicode(FileWith("[A]", "x=ä", "[B]"))
+        Assert.Equal({"x=ä"}, unicode.SektionArray("a"))
+        Assert.True(unicode.SektionRename("A", "C"))
+        Assert.Equal("ä", unicode.WertLesen("C", "x"))
     End Sub
 
     <Fact>
