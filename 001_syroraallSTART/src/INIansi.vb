@@ -183,7 +183,7 @@ Public Class INIansi
             ' after R characters.
             lines = buffer.Split(vbNullChar)
 
-            If R > 0 And R <> 1048574 Then
+            If R > 0 And R <> BufferSize - 2 Then
 
                 Dim zähler As Long = BufferSize
 

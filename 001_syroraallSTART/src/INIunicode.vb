@@ -327,7 +327,7 @@ weiter:
 
         Zeilen = Temp.Split(vbNullChar)
 
-        If groesse > 0 And groesse <> 1048574 Then
+        If groesse > 0 And groesse <> BufferSize - 2 Then
 
             GEster = BufferSize
             zaehler = 0

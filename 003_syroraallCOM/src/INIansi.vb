@@ -231,7 +231,7 @@ Public Class INIansi
         Dim Zwx(0) As String : Zwx(0) = "" : If Pfad <> "" AndAlso File.Exists(Pfad) = True Then
 
             Dim Zw As String = Space$(BufferSize) : Dim Size As Integer = GetPrivateProfileSection(Sektion, Zw, BufferSize, Pfad) : Dim Teile() As String = Zw.Split(New Char())
-            If Size > 0 And Size <> 1048574 Then
+            If Size > 0 And Size <> BufferSize - 2 Then
                 Dim I As Integer = 0
                 Dim x As Int64 = BufferSize
                 ' x counts the characters used, one entry plus its null at a time. For "a=1" and

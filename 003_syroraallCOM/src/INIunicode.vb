@@ -265,7 +265,7 @@ ByVal Wert As String) As Boolean
               ReturnString, BufferSize, m_Pfad)
 
         Dim ReadArray() As String = ReturnString.Split(ControlChars.NullChar)
-        If Insgesamt > 0 And Insgesamt <> 1048574 Then
+        If Insgesamt > 0 And Insgesamt <> BufferSize - 2 Then
             Dim ActLen As Long = BufferSize
             Dim i As Integer = 0
             ' ActLen starts at BufferSize and grows by each entry plus its separator. Example:
