@@ -654,8 +654,9 @@ Module Allgemein
                         For Each nAllplanRoom As Room In nCadElements
                             ' Only the plan's own room, named as on saving, gives its values.
                             Dim nRaumName As String = LCase(AllplanRaumName(nAllplanRoom, "Name"))
+                            Dim nRaumEigen As String = IIf(nRaumName = LCase("pelnodex-pv") Or nRaumName = LCase("syrora-pv"), "true", "")
                             For nID As Integer = 0 To 19
-                                nAllplanMerkmalID(nID) = IIf(nRaumName = LCase("pelnodex-pv") Or nRaumName = LCase("syrora-pv"), "true", "")
+                                nAllplanMerkmalID(nID) = nRaumEigen
                             Next
                             For Each TMPDummy As Object In nAllplanRoom.Attributes
                                 Select Case LCase(TMPDummy.Name)
