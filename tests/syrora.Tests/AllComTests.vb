@@ -1,4 +1,4 @@
-''' <summary>Jobs 8-19: allCOM2022 and allCOM2017 run as processes against a session file.</summary>
+''' <summary>allCOM2022 and allCOM2017 run as processes against a session file.</summary>
 Public Class AllComTests
 
     Private Shared Function Env(ByVal setup As AllComSetup, ByVal tempFolder As String) As Dictionary(Of String, String)

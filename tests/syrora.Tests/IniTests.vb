@@ -1,4 +1,4 @@
-''' <summary>Jobs 1-4: the settings-file classes of 001, and 003's copies.</summary>
+''' <summary>The settings-file classes of 001, and 003's copies.</summary>
 Public Class IniTests
 
     Private ReadOnly Folder As String = NewFolder()

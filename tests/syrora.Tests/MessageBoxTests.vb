@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 6 and 19: the checks that end a program with a message box. They run one after another
+''' The checks that end a program with a message box. They run one after another
 ''' on the display of xvfb-run, and close each box as a user would.
 ''' </summary>
 Public Class MessageBoxTests

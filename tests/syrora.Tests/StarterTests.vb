@@ -1,4 +1,4 @@
-''' <summary>Jobs 5 and 7: the starter program (002) on a stand-in installation, and INIRegistry.</summary>
+''' <summary>The starter program (002) on a stand-in installation, and INIRegistry.</summary>
 Public Class StarterTests
 
     Friend Const TypeLib As String = "TypeLib\{CBA093C2-998C-11D2-A4E4-0000D1106F9C}\1.0\0\"
