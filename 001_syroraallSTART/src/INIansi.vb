@@ -152,7 +152,6 @@ Public Class INIansi
 
         Dim buffer As String = Space(BufferSize)
         R = GetPrivateProfileString(Nothing, Nothing, "", buffer, BufferSize, Pfad)
-        res = "".Split(vbNullChar)
         res = Left(buffer, R).Split(vbNullChar)
 
         For i = 0 To UBound(res)
@@ -187,12 +186,12 @@ Public Class INIansi
 
                 Dim zähler As Long = BufferSize
 
-                Dim lad As Integer = 0
+                Dim i As Integer = 0
                 Dim l As String
 
                 While zähler < BufferSize + R
 
-                    l = lines(lad)
+                    l = lines(i)
 
                     If l.Length > 0 Then
 
@@ -211,7 +210,7 @@ Public Class INIansi
 
                     End If
 
-                    lad += 1
+                    i += 1
 
                 End While
 

@@ -14,11 +14,7 @@ Module INIansiDirect
 
         On Error Resume Next
 
-        Dim blnReturn As Boolean = False
-
-        blnReturn = WritePrivateProfileString(nSektion, nKey, nValue, nFile)
-
-        Return blnReturn
+        DirectWrite = WritePrivateProfileString(nSektion, nKey, nValue, nFile)
 
     End Function
 

@@ -155,8 +155,7 @@ Public Class INIunicode
 
         Dim groesse As Integer
 
-        Dim Temp As String = ""
-        Dim Liste() As String = Temp.Split(vbNullChar)
+        Dim Liste() As String = "".Split(vbNullChar)
         Dim Rückgabe As String
 
         If m_Pfad = "" Then Return Liste
@@ -190,10 +189,10 @@ Public Class INIunicode
 
         On Error Resume Next
 
-        Dim roboStatus As Boolean = False
+        Dim Erfolg As Boolean = False
 
-        If m_Pfad = "" Then Return roboStatus
-        If Not System.IO.File.Exists(m_Pfad) Then Return roboStatus
+        If m_Pfad = "" Then Return Erfolg
+        If Not System.IO.File.Exists(m_Pfad) Then Return Erfolg
         ' Codierung erzwingen
         If Not m_isUnicode Then convertANSI2UNICODE()
 
@@ -205,8 +204,8 @@ Public Class INIunicode
                                                             System.Text.Encoding.Unicode)
 
         ' True is returned even when no match was found, but not when an error occurred.
-        roboStatus = (Err.Number = 0)
-        Return roboStatus
+        Erfolg = (Err.Number = 0)
+        Return Erfolg
 
     End Function
 
@@ -218,9 +217,9 @@ Public Class INIunicode
 
         On Error Resume Next
 
-        Dim roboStatus As Boolean = False
+        Dim Erfolg As Boolean = False
 
-        If Me.m_Pfad = "" Then Return roboStatus
+        If Me.m_Pfad = "" Then Return Erfolg
         ' Codierung erzwingen
         If Not m_isUnicode Then convertANSI2UNICODE()
 
@@ -239,16 +238,16 @@ Public Class INIunicode
         Const FakeValue As String = FakeKey & "|EMPTY"
 
         ' The result reflects the placeholder write and its removal.
-        roboStatus = WritePrivateProfileString(Sektion, FakeKey, FakeValue, Me.m_Pfad) <> 0
+        Erfolg = WritePrivateProfileString(Sektion, FakeKey, FakeValue, Me.m_Pfad) <> 0
 
         ' jetzt im file löschen, so das es nicht auf den Monitor kommt ...
         Call System.IO.File.WriteAllText(Me.m_Pfad, Replace(System.IO.File.ReadAllText(Me.m_Pfad,
                                                             System.Text.Encoding.Default),
                                                            FakeKey & "=" & FakeValue, ""),
                                                             System.Text.Encoding.Unicode)
-        If Err.Number <> 0 Then roboStatus = False
+        If Err.Number <> 0 Then Erfolg = False
 
-        Return roboStatus
+        Return Erfolg
 
     End Function
 
@@ -261,8 +260,7 @@ Public Class INIunicode
 
         Dim groesse As Integer
 
-        Dim Temp As String = ""
-        Dim Liste() As String = Temp.Split(vbNullChar)
+        Dim Liste() As String
         Dim Rückgabe As String
 
         SektionExist = False
@@ -301,7 +299,6 @@ weiter:
 
         Dim groesse As Integer
 
-        Dim Temp As String = ""
 
         ' The result always holds an empty element at index 0, and the found lines follow from
         ' index 1. A missing path or file returns only that element.
@@ -319,29 +316,27 @@ weiter:
         ' character count without the final null.
         groesse = GetPrivateProfileSection(Sektion, Rückgabe, BufferSize, Me.m_Pfad)
 
-        Temp = Rückgabe
-
-        Dim GEster As Long = BufferSize
+        Dim Gelesen As Long = BufferSize
         Dim zaehler As Integer
         Dim logline As String
 
-        Zeilen = Temp.Split(vbNullChar)
+        Zeilen = Rückgabe.Split(vbNullChar)
 
         If groesse > 0 And groesse <> BufferSize - 2 Then
 
-            GEster = BufferSize
+            Gelesen = BufferSize
             zaehler = 0
 
-            ' GEster starts at BufferSize and grows by each line consumed, so the loop ends after
+            ' Gelesen starts at BufferSize and grows by each line consumed, so the loop ends after
             ' groesse characters. For example, "a=1", null, "b=2", null gives groesse 8; each line
             ' adds 4, and the loop stops at BufferSize + 8.
-            Do Until GEster >= (BufferSize + groesse)
+            Do Until Gelesen >= (BufferSize + groesse)
                 logline = Zeilen(zaehler)
 
                 If logline.Length > 0 Then
                     ' The + 1 counts the null that ends each line. Empty entries add nothing, but
                     ' zaehler still moves on.
-                    GEster += logline.Length + 1
+                    Gelesen += logline.Length + 1
 
                     'Erkennung, wenn kein Ende der Sektion erkannt worden ist
                     If Left(logline, Len("----------")) = "----------" Then Exit Do

@@ -20,13 +20,8 @@ Module INIunicodeDirect
         DirectWrite = 0
 
         ' es muss eine Dummydatei vorhanden sein, sonst geht das Ändern NICHT
+        convertANSI2UNICODE(nFileName)
 
-        Dim erg1 As Integer
-
-
-        erg1 = convertANSI2UNICODE(nFileName)
-
-        erg1.ToString()
         DirectWrite = WritePrivateProfileString(nSektion, nKey, nValue, nFileName)
 
     End Function
