@@ -244,7 +244,6 @@ Public Class INIRegistry
         Dim strSource As String
         Dim strDescription As String
         Dim rkBase As RegistryKey
-        Dim strTemp As String
         ' The default is set before the error handler is armed, so every path starts from it.
         QueryValue = objDefault
 
@@ -259,10 +258,7 @@ Public Class INIRegistry
 
             ' The default covers a missing value name. Other stored kinds are converted, so a
             ' DWORD 5 comes back as "5".
-            strTemp = CType(rkBase.GetValue(strValName, objDefault), String)
-
-            QueryValue = strTemp
-            strTemp = ""
+            QueryValue = CType(rkBase.GetValue(strValName, objDefault), String)
             rkBase.Close()
         End If
 
@@ -274,7 +270,6 @@ Public Class INIRegistry
         strSource = Err.Source
         strDescription = Err.Description
         On Error Resume Next
-        strTemp = Nothing
         If rkBase IsNot Nothing Then
             rkBase.Close()
             rkBase = Nothing
@@ -288,7 +283,6 @@ Public Class INIRegistry
         Dim strSource As String
         Dim strDescription As String
         Dim rkBase As RegistryKey
-        Dim arrTemp As Byte()
         QueryValue = objDefault
 
         On Error GoTo [Error]
@@ -301,10 +295,7 @@ Public Class INIRegistry
 
             ' Only a binary value casts to Byte(). A string or DWORD stored under this name fails
             ' the cast.
-            arrTemp = CType(rkBase.GetValue(strValName, objDefault), Byte())
-
-            QueryValue = arrTemp
-            arrTemp = Nothing
+            QueryValue = CType(rkBase.GetValue(strValName, objDefault), Byte())
             rkBase.Close()
         End If
 
@@ -316,7 +307,6 @@ Public Class INIRegistry
         strSource = Err.Source
         strDescription = Err.Description
         On Error Resume Next
-        arrTemp = Nothing
         If rkBase IsNot Nothing Then
             rkBase.Close()
             rkBase = Nothing
@@ -329,7 +319,6 @@ Public Class INIRegistry
         Dim strSource As String
         Dim strDescription As String
         Dim rkBase As RegistryKey
-        Dim intTemp As Integer
         QueryValue = objDefault
 
         On Error GoTo [Error]
@@ -343,8 +332,7 @@ Public Class INIRegistry
 
             ' A stored string such as "42" converts to 42. A non-numeric string, or a QWORD above
             ' 2147483647, fails the conversion.
-            intTemp = CType(rkBase.GetValue(strValName, objDefault), Integer)
-            QueryValue = intTemp
+            QueryValue = CType(rkBase.GetValue(strValName, objDefault), Integer)
             rkBase.Close()
         End If
 
@@ -356,7 +344,6 @@ Public Class INIRegistry
         strSource = Err.Source
         strDescription = Err.Description
         On Error Resume Next
-        intTemp = Nothing
         If rkBase IsNot Nothing Then
             rkBase.Close()
             rkBase = Nothing
@@ -586,7 +573,7 @@ Public Class INIRegistry
     ''' </summary>
     Public Function QueryAllValues(lngrootkey As ERegistryPossibleRoots, strKey As String, ByRef nStrings As List(Of String), ByRef nValues As List(Of String)) As Boolean
         Dim lng_error As Integer
-        Dim nstrSource As String
+        Dim strSource As String
         Dim strDescription As String
         Dim rkBase As RegistryKey
         Dim bReturn As Boolean = False
@@ -619,16 +606,15 @@ Public Class INIRegistry
 [Error]:
 
         lng_error = Err.Number
-        nstrSource = Err.Source
+        strSource = Err.Source
         strDescription = Err.Description
         On Error Resume Next
-        Dim strTemp As String = Nothing
         If rkBase IsNot Nothing Then
             rkBase.Close()
             rkBase = Nothing
         End If
         Err.Clear()
-        Err.Raise(lng_error, nstrSource, strDescription)
+        Err.Raise(lng_error, strSource, strDescription)
         Return bReturn
     End Function
 
