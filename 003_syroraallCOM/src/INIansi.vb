@@ -43,13 +43,12 @@ Public Class INIansi
 
         On Error Resume Next
 
-        WertSchreiben = False : Dim Size As Integer
+        WertSchreiben = False
 
         'wenn kein Dateipfad spez ini
         If Pfad = "" Then Exit Function
         'schreiben in Datei
-        Size = WritePrivateProfileString(Sektion, Schlüssel, Wert, Pfad)
-        WertSchreiben = Size
+        WertSchreiben = WritePrivateProfileString(Sektion, Schlüssel, Wert, Pfad)
     End Function
     'Schlüssel löschen
     'Datei,Sektion,Schlüssel
@@ -58,15 +57,13 @@ Public Class INIansi
         On Error Resume Next
 
         ' The False start value is only replaced by the API result; any error leaves it.
-        SchlüsselLöschen = False : Dim Zw As String, Size As Integer
+        SchlüsselLöschen = False
 
         'wenn kein Dateipfad spez ini
         If Pfad = "" Then Exit Function
         'wert löschen
-        Zw = Nothing
         ' A Nothing value makes WritePrivateProfileString remove the key.
-        Size = WritePrivateProfileString(Sektion, Schlüssel, Zw, Pfad)
-        SchlüsselLöschen = Size
+        SchlüsselLöschen = WritePrivateProfileString(Sektion, Schlüssel, Nothing, Pfad)
     End Function
     'Sektionen lesen
     Function SektionenLesen(Optional BufferSize As Integer = 1024) As String()
@@ -74,7 +71,7 @@ Public Class INIansi
 
         ' Starts as a one-element array holding "", so a missing file still returns an array and
         ' never Nothing.
-        SektionenLesen = "".Split(New Char()) : Dim Zw As String, Size As Integer
+        SektionenLesen = "".Split(vbNullChar) : Dim Zw As String, Size As Integer
 
 
         'wenn kein Dateipfad spez ini
@@ -87,7 +84,7 @@ Public Class INIansi
         Size = GetPrivateProfileString(Nothing, Nothing, "", Zw, BufferSize, Pfad)
 
         'ergebnis ( im standartwert steht das alte )
-        SektionenLesen = Left$(Zw, Size).Split(New Char())
+        SektionenLesen = Left$(Zw, Size).Split(vbNullChar)
 
     End Function
     Function SektionRename(OldSchlüssel As String, NewSchlüssel As String) As Boolean
@@ -140,10 +137,9 @@ Public Class INIansi
         'lesen aus datei
         Size = GetPrivateProfileString(Nothing, Nothing, "", Zw, BufferSize, Pfad)
         'sektionen sind in array
-        Zwx = "".Split(New Char())
         ' Section names come back separated by null characters. The trailing nulls give empty
         ' entries, which the loop skips.
-        Zwx = Left$(Zw, Size).Split(New Char())
+        Zwx = Left$(Zw, Size).Split(vbNullChar)
         For x As Integer = 0 To UBound(Zwx)
             If Zwx.ElementAt(x).Trim = "" Then Continue For
             ' Names are compared trimmed and case-insensitive.
@@ -230,7 +226,7 @@ Public Class INIansi
         ' Element 0 always stays "", so the entries start at index 1.
         Dim Zwx(0) As String : Zwx(0) = "" : If Pfad <> "" AndAlso File.Exists(Pfad) = True Then
 
-            Dim Zw As String = Space$(BufferSize) : Dim Size As Integer = GetPrivateProfileSection(Sektion, Zw, BufferSize, Pfad) : Dim Teile() As String = Zw.Split(New Char())
+            Dim Zw As String = Space$(BufferSize) : Dim Size As Integer = GetPrivateProfileSection(Sektion, Zw, BufferSize, Pfad) : Dim Teile() As String = Zw.Split(vbNullChar)
             If Size > 0 And Size <> BufferSize - 2 Then
                 Dim I As Integer = 0
                 Dim x As Int64 = BufferSize
@@ -238,16 +234,16 @@ Public Class INIansi
                 ' "b=22" with Size 9, x goes 1024, 1028, 1033 and stops.
                 Do While x < BufferSize + Size
 
-                    Dim xx As String = Teile(I)
-                    If xx.Length > 0 Then
-                        x += xx.Length + 1
+                    Dim Zeile As String = Teile(I)
+                    If Zeile.Length > 0 Then
+                        x += Zeile.Length + 1
                         ' A line of ten dashes ends the section for this reader.
-                        If Strings.Left(xx, Strings.Len("----------")) = "----------" Then Exit Do
+                        If Strings.Left(Zeile, Strings.Len("----------")) = "----------" Then Exit Do
                         ' Comments starting with ";" and lines without "=" are left out.
-                        If xx.Substring(0, 1) <> ";" AndAlso Trim(xx) <> "" Then
-                            If xx.Contains("=") Then
+                        If Zeile.Substring(0, 1) <> ";" AndAlso Trim(Zeile) <> "" Then
+                            If Zeile.Contains("=") Then
                                 ReDim Preserve Zwx(UBound(Zwx) + 1)
-                                Zwx(UBound(Zwx)) = Trim(xx)
+                                Zwx(UBound(Zwx)) = Trim(Zeile)
                             End If
                         End If
                     End If
@@ -265,13 +261,12 @@ Public Class INIansi
 
         On Error Resume Next
 
-        SektionLöschen = False : Dim Size As Integer
+        SektionLöschen = False
 
         'wenn kein Dateipfad spez ini
         If Pfad = "" Then Exit Function
         'Wert löschen, kein nKey,kein nValue
-        Size = DeletePrivateProfileSection(Sektion, Nothing, Nothing, Pfad)
-        SektionLöschen = Size
+        SektionLöschen = DeletePrivateProfileSection(Sektion, Nothing, Nothing, Pfad)
     End Function
     Function BackupAnlegen(ZielDatei As String) As Boolean
 

@@ -15,8 +15,7 @@ Module INIansiDirect
 
         DirectWrite = False
         'schreiben
-        Dim x As Integer = WritePrivateProfileString(nSektion, nKey, nValue, nFile)
-        DirectWrite = x <> 0
+        DirectWrite = WritePrivateProfileString(nSektion, nKey, nValue, nFile) <> 0
 
     End Function
     Function DirectRead(nFile As String, nSektion As String, nKey As String, Optional nDefault As String = "", Optional nBufferSize As Integer = 1024) As String

@@ -183,7 +183,6 @@ ByVal Wert As String) As Boolean
         Insgesamt = GetPrivateProfileString(vbNullString, vbNullString, _
               "", ReturnString, BufferSize, m_Pfad)
 
-        ReadSEK = "".Split(ControlChars.NullChar)
         ReadSEK = Left(ReturnString, Insgesamt).Split(ControlChars.NullChar)
         For i As Integer = 0 To UBound(ReadSEK)
             If Not ReadSEK(i).Trim = "" Then
@@ -337,7 +336,6 @@ ByVal Wert As String) As Boolean
     End Function
 
     Private Function convertANSI2UNICODE() As Integer 'Return Value: -1 = Fehler, -2 = Datei ist leer , 0 = Datei ist bereits Unicode , 1 = Datei wurde neu angelegt mit Unicode , 2 = Datei wurde zu Unicode konvertiert
-        Dim return_value As Integer = -2
 
         Try
             If (File.Exists(m_Pfad) = False) Then
@@ -375,7 +373,7 @@ ByVal Wert As String) As Boolean
             Return -1
         End Try
 
-        Return return_value
+        Return -2
     End Function
 
 End Class

@@ -40,7 +40,7 @@ ByVal nSize As Integer, _
         DirectWrite = 0
         ' Converts on every call because no flag is kept. The result is discarded, so the write
         ' runs even if conversion fails.
-        convertANSI2UNICODE(nFileName).ToString()
+        convertANSI2UNICODE(nFileName)
         ' Nonzero means success. 0 is also returned if the call itself raised an error.
         DirectWrite = WritePrivateProfileString(nSektion, nKey, nValue, nFileName)
 
@@ -67,7 +67,6 @@ Optional ByVal nDefault As String = "", _
 
     'Return Value: -1 = Fehler, -2 = Datei ist leer , 0 = Datei ist bereits Unicode , 1 = Datei wurde neu angelegt mit Unicode , 2 = Datei wurde zu Unicode konvertiert
     Private Function convertANSI2UNICODE(ByVal nFile As String) As Integer
-        Dim return_value As Integer = -2
 
         Try
             If (File.Exists(nFile) = False) Then
@@ -95,7 +94,7 @@ Optional ByVal nDefault As String = "", _
             Return -1
         End Try
 
-        Return return_value
+        Return -2
     End Function
 
 #End Region

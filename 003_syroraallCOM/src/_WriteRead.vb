@@ -27,7 +27,6 @@ Module _WriteRead
 
     Public Function txt_WriteAll(ByVal nDatei As String, ByVal nValue As String, ByVal nAppend As Boolean, Optional ByVal UnicodeEncoding As Boolean = False) As String
         On Error Resume Next
-        Dim myValue As String = ""
 
         Dim myEncoding As System.Text.Encoding = System.Text.Encoding.Default 'Default = ANSI
         If UnicodeEncoding = True Then myEncoding = System.Text.Encoding.Unicode 'Unicode
@@ -38,7 +37,7 @@ Module _WriteRead
         SR.Close()
         SR = Nothing
         ' Always returns "", so success cannot be read from the result.
-        Return myValue
+        Return ""
     End Function
 
     Public Function GetEncodingOfFile(ByVal nFile As String) As System.Text.Encoding
