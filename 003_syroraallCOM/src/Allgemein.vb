@@ -84,7 +84,7 @@ Module Allgemein
             If UBound(tmpargs) > 0 Then
                 ' Double quotes are stripped so a quoted path argument such as "C:\x y" can be
                 ' tested with Directory.Exists.
-                nTMPpfad = Trim(Replace(tmpargs(1), Chr(34), ""))
+                nTMPpfad = Trim(Replace(tmpargs(1), ControlChars.Quote, ""))
 
                 If Right(TMPpfad, 1) = "\" Then
                     TMPpfad = Right(TMPpfad, TMPpfad.Length - 1)
@@ -239,7 +239,7 @@ Module Allgemein
 
         SonderZeichenErsetzen = nString
         If Erweitert Then
-            If InStr(SonderZeichenErsetzen, Chr(34), CompareMethod.Text) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, Chr(34), "'")
+            If InStr(SonderZeichenErsetzen, ControlChars.Quote, CompareMethod.Text) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, ControlChars.Quote, "'")
             If InStr(SonderZeichenErsetzen, "[", CompareMethod.Text) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "[", "(")
             If InStr(SonderZeichenErsetzen, "]", CompareMethod.Text) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "]", ")")
             If InStr(SonderZeichenErsetzen, ":", CompareMethod.Text) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, ":", "")
@@ -275,10 +275,10 @@ Module Allgemein
         Dim ret As Boolean = True
         Try
             Err.Number = 0
-            Dim tmpPRJ As New AllplApplication
+            Dim tmpApp As New AllplApplication
             If Err.Number <> 0 Then ret = False
 
-            tmpPRJ = Nothing
+            tmpApp = Nothing
         Catch ex As Exception
             ret = False
         End Try
@@ -376,7 +376,7 @@ Module Allgemein
                 Dim tmpPRJ As AllplProject = tmpApp.ActiveProject
 
                 If Not (tmpPRJ.ActiveLayout.Number = CLng(nPlanNummer)) Then
-                    tmpPRJ.ChangeActiveLayout(CInt(CLng(nPlanNummer)))
+                    tmpPRJ.ChangeActiveLayout(CInt(nPlanNummer))
 
                     ' The layout change is applied to the running session before the active
                     ' document is fetched for ShowAll.
@@ -436,7 +436,7 @@ Module Allgemein
             Dim iniProject As New INIansi(nPath & "\PlanVerw.ini")
 
             If Not File.Exists(nPath & "\plan.mdb") Then Exit Function
-            Dim indexProject As Boolean = IIf(LCase(iniProject.WertLesen("Index", "prj", "", 1024)) = LCase("true"), True, False)
+            Dim indexProject As Boolean = LCase(iniProject.WertLesen("Index", "prj", "", 1024)) = LCase("true")
 
             ' Default 100 means revision remarks of up to 100 characters are kept whole (see the
             ' trim below).
@@ -451,17 +451,17 @@ Module Allgemein
             Dim TMPDatum As Date
             Dim TMPvon As String = ""
 
-            Dim FreigabeDatum As Object = Nothing
-            Dim FreigabeName As Object = Nothing
-            Dim ALLcomIndex As Object = Nothing
-            Dim ALLcomName As Object = Nothing
-            Dim Aenderungsvermerk As Object = Nothing
-            Dim IndexDatum As Object = Nothing
-            Dim IndexAendVermerk As Object = Nothing
-            Dim Int32Date As Object = Nothing
-            Dim ALLcomDate As Object = Nothing
-            Dim Benutzername As Object = Nothing
-            Dim Originator As Object = Nothing
+            Dim nCadIndex As Object = Nothing
+            Dim nCadIndexText As Object = Nothing
+            Dim nCadIndexMemo As Object = Nothing
+            Dim nCadIndexDate As Object = Nothing
+            Dim nCadIndexOriginator As Object = Nothing
+            Dim nCadIndexOriginName As Object = Nothing
+            Dim nCadIndexVerify As Object = Nothing
+            Dim nCadIndexVerifyName As Object = Nothing
+            Dim nCadIndexVerifyDate As Object = Nothing
+            Dim nCadIndexApproval As Object = Nothing
+            Dim nCadIndexApprovalDate As Object = Nothing
 
             Dim nAllplanApplication As AllplApplication = New AllplApplication
             Dim nAllplanLayout As AllplLayout = nAllplanApplication.ActiveProject.ActiveLayout
@@ -550,12 +550,12 @@ Module Allgemein
                 SQLWrite(sqlDat, "DELETE FROM [Index] where [Nr] = " & nAllplanLayout.Number)
                 SQLWrite(sqlDat, "INSERT INTO [Index] ([Nr],[Index_Nr],[Datum],[Bearbeiter]) VALUES(" & nAllplanLayout.Number & ",0,#" & IndexDatumORG & "#,'" & SonderZeichenErsetzen(IndexBearbeiter) & "')")
 
-                nAllplanLayout.GetAlteration(FreigabeDatum, FreigabeName, _
-                    ALLcomIndex, ALLcomName, Aenderungsvermerk, IndexDatum, _
-                    IndexAendVermerk, Int32Date, ALLcomDate, Benutzername, _
-                    Originator)
+                nAllplanLayout.GetAlteration(nCadIndex, nCadIndexText, _
+                    nCadIndexMemo, nCadIndexDate, nCadIndexOriginator, nCadIndexOriginName, _
+                    nCadIndexVerify, nCadIndexVerifyName, nCadIndexVerifyDate, nCadIndexApproval, _
+                    nCadIndexApprovalDate)
                 ' An empty revision list leaves revision 0 as the plan's current revision.
-                If UBound(FreigabeDatum) < 0 Then
+                If UBound(nCadIndex) < 0 Then
                     TMPSQLBefehl = TMPSQLBefehl & ",[Iindex_Nr]=0"
                     TMPSQLBefehl = TMPSQLBefehl & ",[Iindex]=''"
                     TMPSQLBefehl = TMPSQLBefehl & ",[Idatum]=#" & IndexDatumORG & "#"
@@ -563,8 +563,8 @@ Module Allgemein
                     TMPSQLBefehl = TMPSQLBefehl & ",[IBemerkung]=''"
                 Else
                     ' und Plandaten für neue Datenbank zusammenbauen
-                    For AIndex As Integer = 0 To UBound(FreigabeDatum)
-                        TMPPlanDisplaymodeRead = ALLcomIndex(AIndex)
+                    For AIndex As Integer = 0 To UBound(nCadIndex)
+                        TMPPlanDisplaymodeRead = nCadIndexMemo(AIndex)
 
                         ' Keeps the first nIndexZeichen characters when the text is longer than
                         ' that. With 3, "A-Rev" becomes "A-R". With 100, texts of up to 100
@@ -587,18 +587,18 @@ Module Allgemein
                         Else
                             TMPPlanTypeRead = iniPRG.WertLesen("index", AIndex + 1, "", 1024)
                         End If
-                        ' Column mapping by array: ALLcomName supplies Datum, Aenderungsvermerk
-                        ' supplies Bearbeiter and the trimmed ALLcomIndex supplies Bemerkung.
+                        ' Column mapping: the alteration's date goes to Datum, its originator to
+                        ' Bearbeiter and its trimmed memo to Bemerkung.
                         ' CDate throws on a non-date entry and ends the whole read with False.
-                        SQLWrite(sqlDat, "INSERT INTO [Index] ([Nr],[Index_Nr],[Index],[Datum],[Bearbeiter],[Bemerkung]) VALUES(" & nAllplanLayout.Number & "," & AIndex + 1 & ",'" & SonderZeichenErsetzen(TMPPlanTypeRead) & "',#" & Format$(CDate(ALLcomName(AIndex)), "MM-dd-yyyy") & "#,'" & SonderZeichenErsetzen(CStr(Aenderungsvermerk(AIndex))) & "','" & SonderZeichenErsetzen(TMPPlanDisplaymodeRead) & "')")
+                        SQLWrite(sqlDat, "INSERT INTO [Index] ([Nr],[Index_Nr],[Index],[Datum],[Bearbeiter],[Bemerkung]) VALUES(" & nAllplanLayout.Number & "," & AIndex + 1 & ",'" & SonderZeichenErsetzen(TMPPlanTypeRead) & "',#" & Format$(CDate(nCadIndexDate(AIndex)), "MM-dd-yyyy") & "#,'" & SonderZeichenErsetzen(nCadIndexOriginator(AIndex)) & "','" & SonderZeichenErsetzen(TMPPlanDisplaymodeRead) & "')")
 
                         ' Only the last revision is copied into the plan's current revision
                         ' columns.
-                        If AIndex = UBound(FreigabeDatum) Then
+                        If AIndex = UBound(nCadIndex) Then
                             TMPSQLBefehl = TMPSQLBefehl & ",[Iindex_Nr]=" & AIndex + 1
                             TMPSQLBefehl = TMPSQLBefehl & ",[Iindex]='" & SonderZeichenErsetzen(TMPPlanTypeRead) & "'"
-                            TMPSQLBefehl = TMPSQLBefehl & ",[Idatum]=#" & Format$(CDate(ALLcomName(AIndex)), "MM-dd-yyyy") & "#"
-                            TMPSQLBefehl = TMPSQLBefehl & ",[IBearbeiter]='" & SonderZeichenErsetzen(CStr(Aenderungsvermerk(AIndex))) & "'"
+                            TMPSQLBefehl = TMPSQLBefehl & ",[Idatum]=#" & Format$(CDate(nCadIndexDate(AIndex)), "MM-dd-yyyy") & "#"
+                            TMPSQLBefehl = TMPSQLBefehl & ",[IBearbeiter]='" & SonderZeichenErsetzen(nCadIndexOriginator(AIndex)) & "'"
                             TMPSQLBefehl = TMPSQLBefehl & ",[IBemerkung]='" & SonderZeichenErsetzen(TMPPlanDisplaymodeRead) & "'"
                         End If
 
@@ -617,11 +617,11 @@ Module Allgemein
             '********************************************************************************
             iniTMP.WertSchreiben("allcom", "Info", "Planattribute aus Allplan lesen (Eigen)...")
             Try
-                Dim TMPDummy As String = iniPRG.WertLesen("Version", "RaumArea", "", 1024)
+                Dim nRaumArea As String = iniPRG.WertLesen("Version", "RaumArea", "", 1024)
                 ' RaumArea falls back to PlanArea. Only "true" (any case) turns on the area
                 ' column.
-                If TMPDummy = "" Then TMPDummy = iniPRG.WertLesen("Version", "PlanArea", "", 1024)
-                If LCase(TMPDummy) = LCase("true") Then
+                If nRaumArea = "" Then nRaumArea = iniPRG.WertLesen("Version", "PlanArea", "", 1024)
+                If LCase(nRaumArea) = LCase("true") Then
                     Dim nFormat As String = iniPRG.WertLesen("Version", "RaumAreaFormat", "", 1024)
                     If nFormat = "" Then nFormat = "##,##0.000"
                     Dim nFaktor As String = iniPRG.WertLesen("Version", "RaumAreaFaktor", "", 1024)
@@ -642,7 +642,7 @@ Module Allgemein
             Try
                 Dim nAllplanWert As String = iniTMP.WertLesen("allcom", "AllplanWert", "", 1024)
                 Dim nAllplanMerkmal As String = iniTMP.WertLesen("allcom", "AllplanMerkmal", "", 1024)
-                Dim nAllplanMerkmalID(19) As String
+                Dim nEigenFlag(19) As String
                 Dim nAllplanExtend As String = iniTMP.WertLesen("allcom", "AllplanExtend", "", 1024)
                 If LCase(nAllplanExtend) = LCase("true") Then
                     Dim nCadElementFilter As New CadElementFilter
@@ -656,57 +656,57 @@ Module Allgemein
                             Dim nRaumName As String = LCase(AllplanRaumName(nAllplanRoom, "Name"))
                             Dim nRaumEigen As String = IIf(nRaumName = LCase("pelnodex-pv") Or nRaumName = LCase("syrora-pv"), "true", "")
                             For nID As Integer = 0 To 19
-                                nAllplanMerkmalID(nID) = nRaumEigen
+                                nEigenFlag(nID) = nRaumEigen
                             Next
-                            For Each TMPDummy As Object In nAllplanRoom.Attributes
-                                Select Case LCase(TMPDummy.Name)
+                            For Each nAttribut As Object In nAllplanRoom.Attributes
+                                Select Case LCase(nAttribut.Name)
                                     Case LCase(nAllplanWert & " 01")
                                         ' The InStr guard keeps the first room's value for each
                                         ' column, so the UPDATE never names a column twice.
-                                        If nAllplanMerkmalID(0) = "true" And InStr(TMPSQLBefehl, "[Wert01]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert01]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(0) = "true" And InStr(TMPSQLBefehl, "[Wert01]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert01]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 02")
-                                        If nAllplanMerkmalID(1) = "true" And InStr(TMPSQLBefehl, "[Wert02]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert02]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(1) = "true" And InStr(TMPSQLBefehl, "[Wert02]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert02]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 03")
-                                        If nAllplanMerkmalID(2) = "true" And InStr(TMPSQLBefehl, "[Wert03]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert03]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(2) = "true" And InStr(TMPSQLBefehl, "[Wert03]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert03]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 04")
-                                        If nAllplanMerkmalID(3) = "true" And InStr(TMPSQLBefehl, "[Wert04]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert04]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(3) = "true" And InStr(TMPSQLBefehl, "[Wert04]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert04]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 05")
-                                        If nAllplanMerkmalID(4) = "true" And InStr(TMPSQLBefehl, "[Wert05]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert05]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(4) = "true" And InStr(TMPSQLBefehl, "[Wert05]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert05]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 06")
-                                        If nAllplanMerkmalID(5) = "true" And InStr(TMPSQLBefehl, "[Wert06]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert06]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(5) = "true" And InStr(TMPSQLBefehl, "[Wert06]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert06]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 07")
-                                        If nAllplanMerkmalID(6) = "true" And InStr(TMPSQLBefehl, "[Wert07]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert07]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(6) = "true" And InStr(TMPSQLBefehl, "[Wert07]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert07]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 08")
-                                        If nAllplanMerkmalID(7) = "true" And InStr(TMPSQLBefehl, "[Wert08]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert08]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(7) = "true" And InStr(TMPSQLBefehl, "[Wert08]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert08]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 09")
-                                        If nAllplanMerkmalID(8) = "true" And InStr(TMPSQLBefehl, "[Wert09]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert09]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(8) = "true" And InStr(TMPSQLBefehl, "[Wert09]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert09]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 10")
-                                        If nAllplanMerkmalID(9) = "true" And InStr(TMPSQLBefehl, "[Wert10]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert10]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(9) = "true" And InStr(TMPSQLBefehl, "[Wert10]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert10]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 11")
-                                        If nAllplanMerkmalID(10) = "true" And InStr(TMPSQLBefehl, "[Wert11]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert11]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(10) = "true" And InStr(TMPSQLBefehl, "[Wert11]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert11]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 12")
-                                        If nAllplanMerkmalID(11) = "true" And InStr(TMPSQLBefehl, "[Wert12]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert12]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(11) = "true" And InStr(TMPSQLBefehl, "[Wert12]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert12]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 13")
-                                        If nAllplanMerkmalID(12) = "true" And InStr(TMPSQLBefehl, "[Wert13]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert13]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(12) = "true" And InStr(TMPSQLBefehl, "[Wert13]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert13]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 14")
-                                        If nAllplanMerkmalID(13) = "true" And InStr(TMPSQLBefehl, "[Wert14]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert14]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(13) = "true" And InStr(TMPSQLBefehl, "[Wert14]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert14]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 15")
-                                        If nAllplanMerkmalID(14) = "true" And InStr(TMPSQLBefehl, "[Wert15]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert15]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(14) = "true" And InStr(TMPSQLBefehl, "[Wert15]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert15]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 16")
-                                        If nAllplanMerkmalID(15) = "true" And InStr(TMPSQLBefehl, "[Wert16]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert16]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(15) = "true" And InStr(TMPSQLBefehl, "[Wert16]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert16]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 17")
-                                        If nAllplanMerkmalID(16) = "true" And InStr(TMPSQLBefehl, "[Wert17]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert17]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(16) = "true" And InStr(TMPSQLBefehl, "[Wert17]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert17]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 18")
-                                        If nAllplanMerkmalID(17) = "true" And InStr(TMPSQLBefehl, "[Wert18]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert18]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(17) = "true" And InStr(TMPSQLBefehl, "[Wert18]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert18]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 19")
-                                        If nAllplanMerkmalID(18) = "true" And InStr(TMPSQLBefehl, "[Wert19]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert19]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(18) = "true" And InStr(TMPSQLBefehl, "[Wert19]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert19]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 20")
-                                        If nAllplanMerkmalID(19) = "true" And InStr(TMPSQLBefehl, "[Wert20]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert20]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(19) = "true" And InStr(TMPSQLBefehl, "[Wert20]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert20]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
 
                                     Case LCase(nAllplanMerkmal & " 01")
-                                        If nAllplanMerkmalID(0) = "true" And InStr(TMPSQLBefehl, "[Size]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Size]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(0) = "true" And InStr(TMPSQLBefehl, "[Size]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Size]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanMerkmal & " 02")
-                                        If nAllplanMerkmalID(1) = "true" And InStr(TMPSQLBefehl, "[Scale]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Scale]='" & SonderZeichenErsetzen(CStr(TMPDummy.Value)) & "'"
+                                        If nEigenFlag(1) = "true" And InStr(TMPSQLBefehl, "[Scale]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Scale]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
 
                                 End Select
                             Next
@@ -745,27 +745,21 @@ Module Allgemein
 
         Try
             Dim nPrjSTAT As Boolean
-            ' Variable als Boolean deklarieren
             Dim nPlanSTAT As Boolean
-            ' Variable als Boolean deklarieren
             Dim nIndexSTAT As Boolean
-            ' Variable als Boolean deklarieren
             Dim nEigenSTAT As Boolean
-            ' Variable als Boolean deklarieren
             Dim nDokuSTAT As Boolean
-            ' Variable als Boolean deklarieren
 
             Dim nString As String
-            ' Variable als String deklarieren
             Dim AllplanApplication As AllplApplication
             Dim AllplanProject As AllplProject
             Dim tmpAttr As Object
             Dim Zaehler As Integer
             Dim I As Integer
             Dim AllplanLayout As AllplLayout
-            Dim DatumCreationDate As Date
+            Dim DatumChecked As Date
             Dim Anzahl As Long
-            Dim nDatumCreationDate(-1) As Integer
+            Dim nIndexNr(-1) As Integer
             Dim nIndex(-1) As String
             Dim nIndexName(-1) As String
             Dim nIndexDatum(-1) As Date
@@ -903,10 +897,10 @@ Module Allgemein
                     If Len(TMPStr1) >= 1 Then
                         TMPStr1 = Right(TMPStr1, Len(TMPStr1) - 1)
                         If IsDate(TMPStr1) Then
-                            DatumCreationDate = CDate(TMPStr1)
+                            DatumChecked = CDate(TMPStr1)
                             ' The checked state is set only when the date parses. The name alone
                             ' is never written.
-                            AllplanLayout.SetChecked(DatumCreationDate, nString)
+                            AllplanLayout.SetChecked(DatumChecked, nString)
                         End If
                     End If
                 End If
@@ -919,7 +913,7 @@ Module Allgemein
 
                     ' Anzahl 0 gives upper bound -1, i.e. empty arrays. Every array is sized first
                     ' so SetAlteration always receives arrays of the same length.
-                    ReDim nDatumCreationDate(Anzahl - 1)
+                    ReDim nIndexNr(Anzahl - 1)
                     ReDim nIndex(Anzahl - 1)
                     ReDim nIndexName(Anzahl - 1)
                     ReDim nIndexDatum(Anzahl - 1)
@@ -932,7 +926,7 @@ Module Allgemein
                     ReDim nAenderungDatum(Anzahl - 1)
                     If Anzahl > 0 Then
                         For Index = 1 To Anzahl
-                            nDatumCreationDate(Index - 1) = 0
+                            nIndexNr(Index - 1) = 0
                             TMPStr1 = iniTMP.WertLesen("SaveIndex", Index & ".Index", "", 1024)
                             If Len(TMPStr1) >= 1 Then
                                 nIndex(Index - 1) = Right(TMPStr1, Len(TMPStr1) - 1)
@@ -976,7 +970,7 @@ Module Allgemein
                             nAenderungIndexNr(Index - 1) = ""
                         Next Index
                     Else
-                        ReDim nDatumCreationDate(-1)
+                        ReDim nIndexNr(-1)
                         ReDim nIndex(-1)
                         ReDim nIndexName(-1)
                         ReDim nIndexDatum(-1)
@@ -990,7 +984,7 @@ Module Allgemein
                     End If
                     ' Arguments are positional and must stay in this order. The change arrays
                     ' carry only empty strings, default dates and zeros.
-                    AllplanLayout.SetAlteration(nDatumCreationDate, nIndex, _
+                    AllplanLayout.SetAlteration(nIndexNr, nIndex, _
                 nIndexMemo, nIndexDatum, nIndexName, nAenderungIndexNr, _
                 nAenderungAenderung, nAenderungMemo, nAenderungBearbeiter, _
                 nAenderungDatum, nAenderungIndex)
@@ -1030,7 +1024,6 @@ Module Allgemein
 
                 nCadElementFilter = New CadElementFilter
                 nAllplanDocument = AllplanApplication.ActiveDocument
-                nCadElements = New CadElements
                 nCadElementFilter.SetFilterAllRooms()
                 nCadElements = nAllplanDocument.Select(nCadElementFilter)
                 If nCadElements.Count > 0 Then
@@ -1060,16 +1053,16 @@ Module Allgemein
                 If nWerte <> "" Then
                     Dim TMPzeile1 As String
                     Dim TMPzeile2 As String
-                    TMPzeile1 = Chr(9)
-                    TMPzeile2 = Chr(9)
+                    TMPzeile1 = vbTab
+                    TMPzeile2 = vbTab
 
                     TMPStr1 = iniTMP.WertLesen("SaveEigen", "Funktion", "", 1024)
                     If Len(TMPStr1) >= 1 Then
-                        TMPzeile1 = TMPzeile1 & nRoomFunction & Chr(9)
+                        TMPzeile1 = TMPzeile1 & nRoomFunction & vbTab
                         If Len(TMPStr1) = 1 Then
-                            TMPzeile2 = TMPzeile2 & " " & Chr(9)
+                            TMPzeile2 = TMPzeile2 & " " & vbTab
                         Else
-                            TMPzeile2 = TMPzeile2 & Right(TMPStr1, Len(TMPStr1) - 1) & Chr(9)
+                            TMPzeile2 = TMPzeile2 & Right(TMPStr1, Len(TMPStr1) - 1) & vbTab
                         End If
                     End If
 
@@ -1077,32 +1070,32 @@ Module Allgemein
                         For I = 1 To 20
                             TMPStr1 = iniTMP.WertLesen("SaveEigen", "Wert" & Format(I, "00"), "", 1024)
                             If Len(TMPStr1) >= 1 Then
-                                TMPzeile1 = TMPzeile1 & nAllplanWert & " " & Format(I, "00") & Chr(9)
+                                TMPzeile1 = TMPzeile1 & nAllplanWert & " " & Format(I, "00") & vbTab
                                 If Len(TMPStr1) = 1 Then
-                                    TMPzeile2 = TMPzeile2 & " " & Chr(9)
+                                    TMPzeile2 = TMPzeile2 & " " & vbTab
                                 Else
-                                    TMPzeile2 = TMPzeile2 & Right(TMPStr1, Len(TMPStr1) - 1) & Chr(9)
+                                    TMPzeile2 = TMPzeile2 & Right(TMPStr1, Len(TMPStr1) - 1) & vbTab
                                 End If
                             End If
                         Next I
 
                         TMPStr1 = iniTMP.WertLesen("SaveEigen", "Size", "", 1024)
                         If Len(TMPStr1) >= 1 Then
-                            TMPzeile1 = TMPzeile1 & nAllplanMerkmal & " 01" & Chr(9)
+                            TMPzeile1 = TMPzeile1 & nAllplanMerkmal & " 01" & vbTab
                             If Len(TMPStr1) = 1 Then
-                                TMPzeile2 = TMPzeile2 & " " & Chr(9)
+                                TMPzeile2 = TMPzeile2 & " " & vbTab
                             Else
-                                TMPzeile2 = TMPzeile2 & Right(TMPStr1, Len(TMPStr1) - 1) & Chr(9)
+                                TMPzeile2 = TMPzeile2 & Right(TMPStr1, Len(TMPStr1) - 1) & vbTab
                             End If
                         End If
 
                         TMPStr1 = iniTMP.WertLesen("SaveEigen", "Scale", "", 1024)
                         If Len(TMPStr1) >= 1 Then
-                            TMPzeile1 = TMPzeile1 & nAllplanMerkmal & " 02" & Chr(9)
+                            TMPzeile1 = TMPzeile1 & nAllplanMerkmal & " 02" & vbTab
                             If Len(TMPStr1) = 1 Then
-                                TMPzeile2 = TMPzeile2 & " " & Chr(9)
+                                TMPzeile2 = TMPzeile2 & " " & vbTab
                             Else
-                                TMPzeile2 = TMPzeile2 & Right(TMPStr1, Len(TMPStr1) - 1) & Chr(9)
+                                TMPzeile2 = TMPzeile2 & Right(TMPStr1, Len(TMPStr1) - 1) & vbTab
                             End If
                         End If
                     End If
@@ -1113,11 +1106,11 @@ Module Allgemein
                         For I = 6 To 20
                             TMPStr1 = iniTMP.WertLesen("SaveDok", "Merkmal" & Format(I, "00"), "", 1024)
                             If Len(TMPStr1) >= 1 Then
-                                TMPzeile1 = TMPzeile1 & nAllplanMerkmal & " " & Format(I, "00") & Chr(9)
+                                TMPzeile1 = TMPzeile1 & nAllplanMerkmal & " " & Format(I, "00") & vbTab
                                 If Len(TMPStr1) = 1 Then
-                                    TMPzeile2 = TMPzeile2 & " " & Chr(9)
+                                    TMPzeile2 = TMPzeile2 & " " & vbTab
                                 Else
-                                    TMPzeile2 = TMPzeile2 & Right(TMPStr1, Len(TMPStr1) - 1) & Chr(9)
+                                    TMPzeile2 = TMPzeile2 & Right(TMPStr1, Len(TMPStr1) - 1) & vbTab
                                 End If
                             End If
                         Next I
@@ -1127,7 +1120,7 @@ Module Allgemein
                     ' The file is written and imported only when at least one column was added.
                     ' allcom.xac is written anew: one header, then one row per room ID, all with
                     ' the same values.
-                    If TMPzeile1 <> Chr(9) Then
+                    If TMPzeile1 <> vbTab Then
                         If File.Exists(avaDat) Then File.Delete(avaDat)
                         SQLWrite(avaDat, nAllplanRoomID & TMPzeile1)
 
@@ -1247,10 +1240,10 @@ Module Allgemein
                     If File.Exists(avaDat) Then
                         File.Delete(avaDat)
                     End If
-                    SQLWrite(avaDat, nAllplanRoomID & Chr(9) & nAttributeMAKRO(i) & Chr(9))
+                    SQLWrite(avaDat, nAllplanRoomID & vbTab & nAttributeMAKRO(i) & vbTab)
                     Dim tmpArray() As String = Split(nWerte(i), ",")
                     For X As Integer = 0 To tmpArray.Length - 1
-                        SQLWrite(avaDat, tmpArray(X) & Chr(9) & nAttributePV(i) & Chr(9))
+                        SQLWrite(avaDat, tmpArray(X) & vbTab & nAttributePV(i) & vbTab)
                     Next
                     nAllplanDocument.CadUtility.AVAImport(avaDat)
                 End If
