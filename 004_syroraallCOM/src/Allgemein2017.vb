@@ -223,41 +223,41 @@ Partial Module Allgemein
         SonderZeichenErsetzen = nString
         If Erweitert = True Then
             If InStr(SonderZeichenErsetzen, """", CompareMethod.Text) > 0 Then
-                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, """", "'", 1, -1, CompareMethod.Text).ToString
+                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, """", "'", 1, -1, CompareMethod.Text)
             End If
             If InStr(SonderZeichenErsetzen, "[", CompareMethod.Text) > 0 Then
-                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "[", "(", 1, -1, CompareMethod.Text).ToString
+                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "[", "(", 1, -1, CompareMethod.Text)
             End If
             If InStr(SonderZeichenErsetzen, "]", CompareMethod.Text) > 0 Then
-                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "]", ")", 1, -1, CompareMethod.Text).ToString
+                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "]", ")", 1, -1, CompareMethod.Text)
             End If
             If InStr(SonderZeichenErsetzen, ":", CompareMethod.Text) > 0 Then
-                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, ":", "", 1, -1, CompareMethod.Text).ToString
+                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, ":", "", 1, -1, CompareMethod.Text)
             End If
             If InStr(SonderZeichenErsetzen, "*", CompareMethod.Text) > 0 Then
-                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "*", "x", 1, -1, CompareMethod.Text).ToString
+                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "*", "x", 1, -1, CompareMethod.Text)
             End If
             If InStr(SonderZeichenErsetzen, "?", CompareMethod.Text) > 0 Then
-                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "?", "", 1, -1, CompareMethod.Text).ToString
+                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "?", "", 1, -1, CompareMethod.Text)
             End If
             If InStr(SonderZeichenErsetzen, "\", CompareMethod.Text) > 0 Then
-                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "\", "", 1, -1, CompareMethod.Text).ToString
+                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "\", "", 1, -1, CompareMethod.Text)
             End If
             If InStr(SonderZeichenErsetzen, "/", CompareMethod.Text) > 0 Then
-                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "/", "", 1, -1, CompareMethod.Text).ToString
+                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "/", "", 1, -1, CompareMethod.Text)
             End If
             If InStr(SonderZeichenErsetzen, "|", CompareMethod.Text) > 0 Then
-                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "|", "", 1, -1, CompareMethod.Text).ToString
+                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "|", "", 1, -1, CompareMethod.Text)
             End If
             If InStr(SonderZeichenErsetzen, "<", CompareMethod.Text) > 0 Then
-                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "<", "", 1, -1, CompareMethod.Text).ToString
+                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "<", "", 1, -1, CompareMethod.Text)
             End If
             If InStr(SonderZeichenErsetzen, ">", CompareMethod.Text) > 0 Then
-                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, ">", "", 1, -1, CompareMethod.Text).ToString
+                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, ">", "", 1, -1, CompareMethod.Text)
             End If
         Else
             If InStr(SonderZeichenErsetzen, "'", CompareMethod.Text) > 0 Then
-                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "'", "''", 1, -1, CompareMethod.Text).ToString
+                SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "'", "''", 1, -1, CompareMethod.Text)
             End If
         End If
     End Function
@@ -299,12 +299,12 @@ Partial Module Allgemein
             ' Für alle Indextypen durchlaufen
             For Ix As Integer = 1 To AnzahlTypen
                 If debugMode = True Then
-                    Debug.Print(CStr(Ix) & "/" & CStr(AnzahlTypen))
+                    Debug.Print(Ix & "/" & AnzahlTypen)
                 Else
                     ' Progress in percent is Ix*100/(Count+1), so it never reaches 100.
                     ' Example: 4 types give 20, 40, 60, 80. Each type is then stored as
                     ' "Project" plus its ID, with its name as value.
-                    iniTMP.WertSchreiben("allcom", "Info", CType(CLng((Ix * 100) / (AnzahlTypen + 1)), String))
+                    iniTMP.WertSchreiben("allcom", "Info", CLng((Ix * 100) / (AnzahlTypen + 1)))
                 End If
                 ' Wert schreiben
                 iniTMP.WertSchreiben("Language", "Project" & Prj.AttributeTypes.Item(Ix).ID, Prj.AttributeTypes.Item(Ix).Name)    ' als Type
@@ -412,7 +412,7 @@ Partial Module Allgemein
                 If System.IO.File.Exists(nPrjPath & "\plan.mdb") Then
                     ' With [Index] prj=true in the project ini, index labels come from the
                     ' project ini; otherwise they come from the program ini.
-                    Dim mIndex As Boolean = IIf(LCase(iniPRJ.WertLesen("Index", "prj", "", 1024)) = LCase("true"), True, False)
+                    Dim mIndex As Boolean = LCase(iniPRJ.WertLesen("Index", "prj", "", 1024)) = LCase("true")
                     ' Defaults to 100 and is replaced by a numeric IndexZeichen. A positive
                     ' value also enables the full index rewrite below.
                     Dim mIndexBegr As Long = 100
@@ -1066,7 +1066,7 @@ Partial Module Allgemein
                 Dim nRoomTemp As String = ""
                 Dim RoomsFullFilter As NALLCOMSERVERLib.CadElementFilter = New NALLCOMSERVERLib.CadElementFilter
                 Dim AllplanDoc As NALLCOMSERVERLib.AllplDocument = Allpl.ActiveDocument
-                Dim PlainRooms As NALLCOMSERVERLib.CadElements = New NALLCOMSERVERLib.CadElements
+                Dim PlainRooms As NALLCOMSERVERLib.CadElements
                 RoomsFullFilter.SetFilterAllRooms()
                 PlainRooms = AllplanDoc.Select(RoomsFullFilter)
                 If PlainRooms.Count > 0 Then
@@ -1228,25 +1228,25 @@ Partial Module Allgemein
         Dim bOK As Boolean = False
 
         Try
-            Dim nRaume As Integer = 0
+            Dim nMakroAnzahl As Integer = 0
             Dim nRaumID As String = iniTMP.WertLesen("allcom", "AllplanRoomID", "", 1024)
-            Dim nRaumMaxTxt As String = Trim(iniTMP.WertLesen("allcom", "Max", "", 1024))
+            Dim nMaxTxt As String = Trim(iniTMP.WertLesen("allcom", "Max", "", 1024))
 
 
-            If nRaumMaxTxt = "" Or Not IsNumeric(nRaumMaxTxt) Then
+            If nMaxTxt = "" Or Not IsNumeric(nMaxTxt) Then
                 ' info wenn nicht vorhanden
             Else
 
-                nRaume = CInt(nRaumMaxTxt)
+                nMakroAnzahl = CInt(nMaxTxt)
                 ' The arrays are sized Max+1 so that definitions use indexes 1 to Max; index 0
                 ' stays unused.
-                Dim nRome() As String = New String(nRaume) {}
-                Dim nAttributMakro() As String = New String(nRaume) {}
-                Dim nAttributPV() As String = New String(nRaume) {}
-                Dim nWert() As String = New String(nRaume) {}
+                Dim nMakroName() As String = New String(nMakroAnzahl) {}
+                Dim nAttributMakro() As String = New String(nMakroAnzahl) {}
+                Dim nAttributPV() As String = New String(nMakroAnzahl) {}
+                Dim nWert() As String = New String(nMakroAnzahl) {}
 
-                For i As Integer = 1 To nRaume
-                    nRome(i) = Trim(iniTMP.WertLesen("allcom", i & ".MakroName", "", 1024))
+                For i As Integer = 1 To nMakroAnzahl
+                    nMakroName(i) = Trim(iniTMP.WertLesen("allcom", i & ".MakroName", "", 1024))
                     nAttributMakro(i) = Trim(iniTMP.WertLesen("allcom", i & ".AttributeMakro", "", 1024))
                     nAttributPV(i) = Trim(iniTMP.WertLesen("allcom", i & ".AttributePV", "", 1024))
                     nWert(i) = ""
@@ -1257,7 +1257,7 @@ Partial Module Allgemein
                 Dim AllplDoc As NALLCOMSERVERLib.AllplDocument = Allpl.ActiveDocument
                 Dim elements As NALLCOMSERVERLib.CadElements
                 Dim filter As NALLCOMSERVERLib.CadElementFilter
-                Dim iNSTANCE As NALLCOMSERVERLib.SmartSymbolInstance
+                Dim nInstance As NALLCOMSERVERLib.SmartSymbolInstance
 
                 filter = New NALLCOMSERVERLib.CadElementFilter()
 
@@ -1268,15 +1268,15 @@ Partial Module Allgemein
                 If elements.Count > 0 Then
                     ' elements.Item is addressed with indexes 1 to Count.
                     For i As Integer = 1 To elements.Count
-                        iNSTANCE = elements.Item(i)
-                        nSmartName = iNSTANCE.SmartSymbol.Name
+                        nInstance = elements.Item(i)
+                        nSmartName = nInstance.SmartSymbol.Name
 
-                        For x As Integer = 1 To UBound(nRome)
+                        For x As Integer = 1 To UBound(nMakroName)
                             ' Names are compared trimmed and case-insensitively. One instance
                             ' can match several definitions that share a macro name.
-                            If nSmartName.Trim.ToLower = nRome(x).Trim.ToLower Then
+                            If nSmartName.Trim.ToLower = nMakroName(x).Trim.ToLower Then
                                 ' allplan raum gefunden
-                                For Each Al_SSAttribute As Object In iNSTANCE.Attributes
+                                For Each Al_SSAttribute As Object In nInstance.Attributes
                                     Select Case LCase(Al_SSAttribute.Name)
                                         Case LCase(nRaumID)
                                             If nWert(x) = "" Then
@@ -1292,7 +1292,7 @@ Partial Module Allgemein
 
                     Next
                 End If
-                iNSTANCE = Nothing
+                nInstance = Nothing
                 elements = Nothing
                 filter = Nothing
 

@@ -14,7 +14,7 @@ Partial Module Allgemein
             If System.IO.Directory.Exists(nPrjPath) Then
                 Dim iniPRJ As New INIansi(nPrjPath & "\PlanVerw.ini")
                 If System.IO.File.Exists(nPrjPath & "\plan.mdb") Then
-                    Dim mIndex As Boolean = IIf(LCase(iniPRJ.WertLesen("Index", "prj", "", 1024)) = LCase("true"), True, False)
+                    Dim mIndex As Boolean = LCase(iniPRJ.WertLesen("Index", "prj", "", 1024)) = LCase("true")
                     Dim mIndexBegr As Long = 100
                     If IsNumeric(iniTMP.WertLesen("allcom", "IndexZeichen", "", 1024)) = True Then
                         mIndexBegr = CLng(iniTMP.WertLesen("allcom", "IndexZeichen", "", 1024))
