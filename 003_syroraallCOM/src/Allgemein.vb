@@ -642,7 +642,6 @@ Module Allgemein
             Try
                 Dim nAllplanWert As String = iniTMP.WertLesen("allcom", "AllplanWert", "", 1024)
                 Dim nAllplanMerkmal As String = iniTMP.WertLesen("allcom", "AllplanMerkmal", "", 1024)
-                Dim nEigenFlag(19) As String
                 Dim nAllplanExtend As String = iniTMP.WertLesen("allcom", "AllplanExtend", "", 1024)
                 If LCase(nAllplanExtend) = LCase("true") Then
                     Dim nCadElementFilter As New CadElementFilter
@@ -655,58 +654,55 @@ Module Allgemein
                             ' Only the plan's own room, named as on saving, gives its values.
                             Dim nRaumName As String = LCase(AllplanRaumName(nAllplanRoom, "Name"))
                             Dim nRaumEigen As String = IIf(nRaumName = LCase("pelnodex-pv") Or nRaumName = LCase("syrora-pv"), "true", "")
-                            For nID As Integer = 0 To 19
-                                nEigenFlag(nID) = nRaumEigen
-                            Next
                             For Each nAttribut As Object In nAllplanRoom.Attributes
                                 Select Case LCase(nAttribut.Name)
                                     Case LCase(nAllplanWert & " 01")
                                         ' The InStr guard keeps the first room's value for each
                                         ' column, so the UPDATE never names a column twice.
-                                        If nEigenFlag(0) = "true" And InStr(TMPSQLBefehl, "[Wert01]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert01]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert01]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert01]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 02")
-                                        If nEigenFlag(1) = "true" And InStr(TMPSQLBefehl, "[Wert02]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert02]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert02]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert02]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 03")
-                                        If nEigenFlag(2) = "true" And InStr(TMPSQLBefehl, "[Wert03]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert03]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert03]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert03]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 04")
-                                        If nEigenFlag(3) = "true" And InStr(TMPSQLBefehl, "[Wert04]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert04]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert04]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert04]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 05")
-                                        If nEigenFlag(4) = "true" And InStr(TMPSQLBefehl, "[Wert05]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert05]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert05]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert05]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 06")
-                                        If nEigenFlag(5) = "true" And InStr(TMPSQLBefehl, "[Wert06]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert06]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert06]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert06]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 07")
-                                        If nEigenFlag(6) = "true" And InStr(TMPSQLBefehl, "[Wert07]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert07]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert07]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert07]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 08")
-                                        If nEigenFlag(7) = "true" And InStr(TMPSQLBefehl, "[Wert08]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert08]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert08]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert08]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 09")
-                                        If nEigenFlag(8) = "true" And InStr(TMPSQLBefehl, "[Wert09]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert09]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert09]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert09]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 10")
-                                        If nEigenFlag(9) = "true" And InStr(TMPSQLBefehl, "[Wert10]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert10]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert10]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert10]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 11")
-                                        If nEigenFlag(10) = "true" And InStr(TMPSQLBefehl, "[Wert11]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert11]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert11]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert11]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 12")
-                                        If nEigenFlag(11) = "true" And InStr(TMPSQLBefehl, "[Wert12]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert12]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert12]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert12]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 13")
-                                        If nEigenFlag(12) = "true" And InStr(TMPSQLBefehl, "[Wert13]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert13]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert13]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert13]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 14")
-                                        If nEigenFlag(13) = "true" And InStr(TMPSQLBefehl, "[Wert14]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert14]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert14]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert14]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 15")
-                                        If nEigenFlag(14) = "true" And InStr(TMPSQLBefehl, "[Wert15]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert15]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert15]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert15]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 16")
-                                        If nEigenFlag(15) = "true" And InStr(TMPSQLBefehl, "[Wert16]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert16]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert16]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert16]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 17")
-                                        If nEigenFlag(16) = "true" And InStr(TMPSQLBefehl, "[Wert17]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert17]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert17]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert17]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 18")
-                                        If nEigenFlag(17) = "true" And InStr(TMPSQLBefehl, "[Wert18]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert18]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert18]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert18]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 19")
-                                        If nEigenFlag(18) = "true" And InStr(TMPSQLBefehl, "[Wert19]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert19]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert19]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert19]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanWert & " 20")
-                                        If nEigenFlag(19) = "true" And InStr(TMPSQLBefehl, "[Wert20]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert20]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Wert20]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Wert20]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
 
                                     Case LCase(nAllplanMerkmal & " 01")
-                                        If nEigenFlag(0) = "true" And InStr(TMPSQLBefehl, "[Size]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Size]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Size]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Size]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
                                     Case LCase(nAllplanMerkmal & " 02")
-                                        If nEigenFlag(1) = "true" And InStr(TMPSQLBefehl, "[Scale]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Scale]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
+                                        If nRaumEigen = "true" And InStr(TMPSQLBefehl, "[Scale]", CompareMethod.Text) = 0 Then TMPSQLBefehl = TMPSQLBefehl & ",[Scale]='" & SonderZeichenErsetzen(nAttribut.Value) & "'"
 
                                 End Select
                             Next
